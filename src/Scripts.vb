@@ -1,0 +1,202 @@
+''' <summary>
+''' Adds nothing to CSScript except the constructor.
+''' </summary>
+Public Class CSCanvasPattern : Inherits CSScript
+    Sub New(ByVal Browser As DOMBase)
+        MyBase.New(Browser)
+    End Sub
+
+End Class
+    
+Public Class CSCanvasGradient : Inherits CSScript
+
+    Public Sub addColorStop(offset As Decimal, color As String)
+        ' Values are formatted with the current culture, so the script expects '.' as the decimal
+        ' separator; color goes inside single quotes and must not contain one.
+        Exec($".addColorStop({offset},'{color}')")
+    End Sub
+
+    Sub New(ByVal Browser As DOMBase)
+        MyBase.New(Browser)
+    End Sub
+
+
+End Class
+
+Public Class CSImageData : Inherits CSScript
+    Public ReadOnly Property height As Integer
+        Get
+            Return get_Dec("height")
+        End Get
+    End Property
+
+    Public ReadOnly Property width As Integer
+        Get
+            Return get_Dec("width")
+        End Get
+    End Property
+
+    Public ReadOnly Property data As Byte()
+        Get
+        End Get
+    End Property
+
+    Sub New(ByVal Browser As DOMBase)
+        MyBase.New(Browser)
+    End Sub
+End Class
+
+''' <summary>
+''' Each method sends Exec a call fragment that starts with a dot, and the calls run in the order
+''' they are made.
+''' </summary>
+Public Class CSPath2D : Inherits CSScript
+
+    Sub New(ByVal Browser As DOMBase)
+        MyBase.New(Browser)
+    End Sub
+
+
+    Public Sub addPath(ByVal path As CSPath2D)
+        Exec($".addPath('{path.JSRef}')")
+    End Sub
+
+    ''' <summary>
+    ''' Angles are in radians, as canvas arc expects.
+    ''' </summary>
+    Public Sub arc(ByVal x As Decimal, ByVal y As Decimal, ByVal radius As Decimal, startAngle As Decimal, endAngle As Decimal, Optional counterclockwise As Boolean = False)
+        Exec($".arc({x},{y},{radius},{startAngle},{endAngle},{Utilities.ToJS(counterclockwise)})")
+    End Sub
+
+    Public Sub arcTo(x1 As Decimal, y1 As Decimal, x2 As Decimal, y2 As Decimal, radius As Decimal)
+        Exec($".arcTo({x1},{y1},{x2},{y2},{radius})")
+    End Sub
+
+    Public Sub bezierCurveTo(cp1x As Decimal, cp1y As Decimal, cp2x As Decimal, cp2y As Decimal, x As Decimal, y As Decimal)
+        Exec($".bezierCurveTo({cp1x},{cp1y},{cp2x},{cp2y},{x},{y})")
+    End Sub
+
+    Public Sub closePath()
+        Exec($".closePath()")
+    End Sub
+
+    ''' <summary>
+    ''' Rotation and both angles are in radians.
+    ''' </summary>
+    Public Sub ellipse(x As Decimal, y As Decimal, radiusX As Decimal, radiusY As Decimal, rotation As Decimal, startAngle As Decimal, endAngle As Decimal, Optional counterclockwise As Boolean = False)
+        Exec($".ellipse({x},{y},{radiusX},{radiusY},{rotation},{startAngle},{endAngle},{Utilities.ToJS(counterclockwise)})")
+    End Sub
+
+    Public Sub lineTo(x As Decimal, y As Decimal)
+        Exec($".lineTo({x},{y})")
+    End Sub
+
+    Public Sub moveTo(x As Decimal, y As Decimal)
+        Exec($".moveTo({x},{y})")
+    End Sub
+
+    Public Sub quadraticCurveTo(cpx As Decimal, cpy As Decimal, x As Decimal, y As Decimal)
+        Exec($".quadraticCurveTo({cpx},{cpy},{x},{y})")
+    End Sub
+
+    ''' <summary>
+    ''' Takes Integers, unlike the other methods, so this wrapper cannot express fractional
+    ''' rectangles.
+    ''' </summary>
+    Public Sub rect(x As Integer, y As Integer, width As Integer, height As Integer)
+        Exec($".rect({x},{y},{width},{height})")
+    End Sub
+End Class
+
+''' <summary>
+''' Each property calls get_Dec on every read; no values are cached.
+''' </summary>
+Public Class CSTextMetrics : Inherits CSScript
+    ''' <summary>
+    ''' Measured from the baseline set by textBaseline; positive values lie above it.
+    ''' </summary>
+    Public ReadOnly Property actualBoundingBoxAscent As Decimal
+        Get
+            Return get_Dec("actualBoundingBoxAscent")
+        End Get
+    End Property
+
+    Public ReadOnly Property actualBoundingBoxDescent As Decimal
+        Get
+            Return get_Dec("actualBoundingBoxDescent")
+        End Get
+    End Property
+
+    Public ReadOnly Property actualBoundingBoxLeft As Decimal
+        Get
+            Return get_Dec("actualBoundingBoxLeft")
+        End Get
+    End Property
+
+    Public ReadOnly Property actualBoundingBoxRight As Decimal
+        Get
+            Return get_Dec("actualBoundingBoxRight")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Baseline values are offsets from the baseline set by textBaseline.
+    ''' </summary>
+    Public ReadOnly Property alphabeticBaseline As Decimal
+        Get
+            Return get_Dec("alphabeticBaseline")
+        End Get
+    End Property
+
+    Public ReadOnly Property emHeightAscent As Decimal
+        Get
+            Return get_Dec("emHeightAscent")
+        End Get
+    End Property
+
+    Public ReadOnly Property emHeightDescent As Decimal
+        Get
+            Return get_Dec("emHeightDescent")
+        End Get
+    End Property
+
+    Public ReadOnly Property fontBoundingBoxAscent As Decimal
+        Get
+            Return get_Dec("fontBoundingBoxAscent")
+        End Get
+    End Property
+
+    Public ReadOnly Property fontBoundingBoxDescent As Decimal
+        Get
+            Return get_Dec("fontBoundingBoxDescent")
+        End Get
+    End Property
+
+    Public ReadOnly Property hangingBaseline As Decimal
+        Get
+            Return get_Dec("hangingBaseline")
+        End Get
+    End Property
+
+    Public ReadOnly Property ideographicBaseline As Decimal
+        Get
+            Return get_Dec("ideographicBaseline")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Advance width of the measured text.
+    ''' </summary>
+    Public ReadOnly Property width As Decimal
+        Get
+            Return get_Dec("width")
+        End Get
+    End Property
+
+    Sub New(ByVal Browser As DOMBase)
+        MyBase.New(Browser)
+    End Sub
+
+
+ 
+End Class

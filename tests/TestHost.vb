@@ -1,0 +1,117 @@
+Imports System.Runtime.ExceptionServices
+Imports System.Threading
+
+''' <summary>
+''' Runs a test body on its own UI (STA) thread and waits there for the browser's events, pumping messages
+''' as a WinForms program does.
+''' </summary>
+Public Module TestHost
+    Public Sub Run(Body As Action, Optional TimeoutMs As Integer = 90000)
+        Dim Failure As Exception = Nothing
+        Dim Worker As New Thread(
+            Sub()
+                Try
+                    Body()
+                Catch Ex As Exception
+                    Failure = Ex
+                Finally
+                    For Each Open In Application.OpenForms.Cast(Of Form).ToList()
+                        Open.Dispose()
+                    Next
+                End Try
+            End Sub)
+        Worker.SetApartmentState(ApartmentState.STA)
+        Worker.IsBackground = True
+        Worker.Start()
+        If Not Worker.Join(TimeoutMs) Then Throw New TimeoutException("The test body did not finish in time.")
+        If Failure IsNot Nothing Then ExceptionDispatchInfo.Capture(Failure).Throw()
+    End Sub
+
+    Public Function NewView(Of T As {DOMBase, New})() As T
+        Dim Host As New Form With {.Width = 1000, .Height = 700}
+        Dim View As New T With {.Dock = DockStyle.Fill}
+        Host.Controls.Add(View)
+        Host.Show()
+        Return View
+    End Function
+
+    Public Sub Load(View As DOMBase, Html As String)
+        Open(View, Sub() View.LoadHTML(Html))
+    End Sub
+
+    Public Sub Go(View As DOMBase, Url As String)
+        Open(View, Sub() View.Navigate(Url))
+    End Sub
+
+    Private Sub Open(View As DOMBase, Start As Action)
+        Dim Loading, Complete As Boolean
+        Dim OnLoading = Sub(sender As DOMBase, e As Utilities.WindowLoadingArgs) Loading = True
+        Dim OnComplete = Sub(sender As DOMBase, e As Utilities.WindowLoadingArgs) Complete = True
+        AddHandler View.DocumentLoading, OnLoading
+        AddHandler View.DocumentComplete, OnComplete
+        Start()
+        Dim Done = WaitFor(Function() Loading And Complete, 30000)
+        RemoveHandler View.DocumentLoading, OnLoading
+        RemoveHandler View.DocumentComplete, OnComplete
+        If Not Done Then Throw New TimeoutException("The page did not load.")
+    End Sub
+
+    Public Function WaitFor(Condition As Func(Of Boolean), Optional TimeoutMs As Integer = 15000) As Boolean
+        Dim Watch = Stopwatch.StartNew()
+        Do Until Condition()
+            If Watch.ElapsedMilliseconds > TimeoutMs Then Return False
+            Application.DoEvents()
+            Thread.Sleep(10)
+        Loop
+        Return True
+    End Function
+
+    Public Sub Pump(Ms As Integer)
+        WaitFor(Function() False, Ms)
+    End Sub
+End Module
+
+''' <summary>
+''' A web server on a free port of 127.0.0.1 that answers each request with the test's handler.
+''' </summary>
+Public Class TestServer
+    Implements IDisposable
+    Private ReadOnly Listener As New HttpListener()
+    Public ReadOnly Url As String
+
+    Public Sub New(Handler As Action(Of HttpListenerContext))
+        Dim Probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        Probe.Start()
+        Url = $"http://127.0.0.1:{CType(Probe.LocalEndpoint, IPEndPoint).Port}/"
+        Probe.Stop()
+        Listener.Prefixes.Add(Url)
+        Listener.Start()
+        Dim Accept As AsyncCallback = Nothing
+        Accept = Sub(Result)
+                     Dim Context As HttpListenerContext
+                     Try
+                         Context = Listener.EndGetContext(Result)
+                         Listener.BeginGetContext(Accept, Nothing)
+                     Catch
+                         Return
+                     End Try
+                     Try
+                         Handler(Context)
+                     Finally
+                         Context.Response.Close()
+                     End Try
+                 End Sub
+        Listener.BeginGetContext(Accept, Nothing)
+    End Sub
+
+    ''' <summary>Writes Text as the response body with the given content type.</summary>
+    Public Shared Sub Reply(Context As HttpListenerContext, Text As String, Optional Type As String = "text/html")
+        Dim Bytes = System.Text.Encoding.UTF8.GetBytes(Text)
+        Context.Response.ContentType = Type
+        Context.Response.OutputStream.Write(Bytes, 0, Bytes.Length)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Listener.Close()
+    End Sub
+End Class

@@ -15,8 +15,8 @@ Public Module TestHost
                 Catch Ex As Exception
                     Failure = Ex
                 Finally
-                    For Each Open In Application.OpenForms.Cast(Of Form).ToList()
-                        Open.Dispose()
+                    For Each Shown In Application.OpenForms.Cast(Of Form).ToList()
+                        Shown.Dispose()
                     Next
                 End Try
             End Sub)
@@ -57,7 +57,7 @@ Public Module TestHost
     End Sub
 
     Public Function WaitFor(Condition As Func(Of Boolean), Optional TimeoutMs As Integer = 15000) As Boolean
-        Dim Watch = Stopwatch.StartNew()
+        Dim Watch = Diagnostics.Stopwatch.StartNew()
         Do Until Condition()
             If Watch.ElapsedMilliseconds > TimeoutMs Then Return False
             Application.DoEvents()

@@ -82,8 +82,8 @@ Public Class CSTabButton
 		BorderPath = Utilities.TabPath(Size, BorderRadius + 1)
 		' The clip region is one pixel larger with a tighter radius than the border path. Paint
 		' draws it in the strip's back colour first, then the border over it, to soften the
-		' clipped edge.
-		SmoothPath = Utilities.TabPath(New Size(Size.Width + 1, Size.Height + 1), BorderRadius - 2)
+		' clipped edge. The radius stays at least 1: an arc of size 0 is invalid.
+		SmoothPath = Utilities.TabPath(New Size(Size.Width + 1, Size.Height + 1), Math.Max(BorderRadius - 2, 1))
 		Btn.Region = New Region(SmoothPath)
 	End Sub
 	Private Sub Lbl_Click(sender As Object, e As EventArgs) Handles Lbl.Click
@@ -214,7 +214,7 @@ Public Class CSTabButton
 		Text = "Loading..."
 	End Sub
 	Private Sub Web_DocumentLoading(sender As DOMBase, e As Utilities.WindowLoadingArgs) Handles Web.DocumentLoading
-		Text = e.Url
+		If Text = "Loading..." Then Text = e.Url
 	End Sub
 	Private Sub Web_DOMActivated(Browser As CEFView) Handles Web.DOMActivated
 		Owner.DOMActivated(Browser)

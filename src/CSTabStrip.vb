@@ -147,7 +147,7 @@ Partial Public Class CSTabStrip
         ' "/" is floating-point division, so with no tabs this gives Infinity, which is capped at
         ' 240 rather than throwing. Example: width 534 with 3 tabs gives (534 - 54) / 3 = 160.
         Dim newWidth = Math.Min((Me.Width - 54) / tabCount, 240)
-        For Each Tab In Me.Items.OfType(Of CSTabButton)
+        For Each Tab As CSTabButton In Me.Items.OfType(Of CSTabButton)
             Tab.Width = newWidth
         Next
         ' The paint handler starts the right divider segment here.
@@ -232,7 +232,7 @@ Partial Public Class CSTabStrip
         End Get
     End Property
 
-    Private DividerPen As Pen
+    Private DividerPen As New Pen(Color.Gainsboro)
     Private BorderBrush As Brush
     Private TabsWidth As Integer
     Private Sub TabStrip_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint

@@ -48,7 +48,7 @@ Class UrlTextbox : Inherits ToolStripControlHost
                 ' When a request is already running, none is started. The running request's
                 ' completion builds the list using the current FindText.
                 If Not Web.IsBusy Then Web.DownloadStringAsync(
-                    New Uri($"https://suggestqueries.google.com/complete/search?client=chrome&hl={Instance.SuggestLanguage}&q=" & Uri.EscapeDataString(FindText)))
+                    New Uri(String.Format(CSNavStrip.SuggestUrl, Instance.SuggestLanguage) & Uri.EscapeDataString(FindText)))
             Else
                 GetUrlSuggestions(8)
                 ShowSuggestions()

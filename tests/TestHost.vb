@@ -6,24 +6,36 @@ Imports System.Threading
 ''' as a WinForms program does.
 ''' </summary>
 Public Module TestHost
+    Private ReadOnly Queue As New System.Collections.Concurrent.BlockingCollection(Of Action)
+    Private UiThread As Thread
     Public Sub Run(Body As Action, Optional TimeoutMs As Integer = 90000)
+        SyncLock Queue
+            If UiThread Is Nothing Then
+                UiThread = New Thread(Sub()
+                                          For Each A In Queue.GetConsumingEnumerable()
+                                              A()
+                                          Next
+                                      End Sub)
+                UiThread.SetApartmentState(ApartmentState.STA)
+                UiThread.IsBackground = True
+                UiThread.Start()
+            End If
+        End SyncLock
         Dim Failure As Exception = Nothing
-        Dim Worker As New Thread(
-            Sub()
-                Try
-                    Body()
-                Catch Ex As Exception
-                    Failure = Ex
-                Finally
-                    For Each Shown In Application.OpenForms.Cast(Of Form).ToList()
-                        Shown.Dispose()
-                    Next
-                End Try
-            End Sub)
-        Worker.SetApartmentState(ApartmentState.STA)
-        Worker.IsBackground = True
-        Worker.Start()
-        If Not Worker.Join(TimeoutMs) Then Throw New TimeoutException("The test body did not finish in time.")
+        Dim Done As New ManualResetEventSlim
+        Queue.Add(Sub()
+                      Try
+                          Body()
+                      Catch Ex As Exception
+                          Failure = Ex
+                      Finally
+                          For Each Shown As Form In Application.OpenForms.Cast(Of Form).ToList()
+                              Shown.Dispose()
+                          Next
+                          Done.Set()
+                      End Try
+                  End Sub)
+        If Not Done.Wait(TimeoutMs) Then Throw New TimeoutException("The test body did not finish in time.")
         If Failure IsNot Nothing Then ExceptionDispatchInfo.Capture(Failure).Throw()
     End Sub
 

@@ -696,9 +696,13 @@ Namespace CefSharp.WinForms
             RaiseEvent TitleChanged(Me, New TitleChangedEventArgs(title))
         End Sub
 
+        ''' <summary>The address last reported by AddressChanged; the first page is reported even when Load stored it early.</summary>
+        Private _reportedAddress As String
+
         Private Sub SetAddress(url As String)
-            If url = _address Then Return
             _address = url
+            If url = _reportedAddress Then Return
+            _reportedAddress = url
             RaiseEvent AddressChanged(Me, New AddressChangedEventArgs(BrowserObj, url))
         End Sub
 

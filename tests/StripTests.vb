@@ -1,0 +1,165 @@
+Imports System.Reflection
+
+''' <summary>
+''' The tab strip and the navigation strip in a window made as a program makes it: the strips over a panel that takes a
+''' new CEFView for each tab the strip asks for.
+''' </summary>
+Public Class StripTests
+    Private Shared Function NewHost() As CSTabStrip
+        Dim Host As New Form With {.Width = 1000, .Height = 700}
+        Dim Views As New Panel With {.Dock = DockStyle.Fill}
+        Dim Tabs As New CSTabStrip With {.Dock = DockStyle.Top}
+        Host.Controls.AddRange({Views, New CSNavStrip With {.Dock = DockStyle.Top}, Tabs})
+        AddHandler Tabs.BrowserRequested, Sub(Tab As CSTabButton, ByRef View As CEFView)
+                                              View = New CEFView With {.Dock = DockStyle.Fill}
+                                              Views.Controls.Add(View)
+                                          End Sub
+        Host.Show()
+        Return Tabs
+    End Function
+
+    Private Shared Function Nav(Tabs As CSTabStrip) As CSNavStrip
+        Return Tabs.Parent.Controls.OfType(Of CSNavStrip).First
+    End Function
+
+    Private Shared Function Box(Tabs As CSTabStrip) As UrlTextbox
+        Return Nav(Tabs).Items.OfType(Of UrlTextbox).First
+    End Function
+
+    ''' <summary>Types Text into the address box and presses Enter.</summary>
+    Private Shared Sub Enter(Tabs As CSTabStrip, Text As String)
+        Dim Txt = Box(Tabs).Control.Controls.OfType(Of TextBox).First
+        Txt.Text = Text
+        GetType(TextBox).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Txt, {New KeyEventArgs(Keys.Enter)})
+    End Sub
+
+    Private Shared Function Titled(Context As HttpListenerContext) As String
+        Return $"<title>Page {Context.Request.Url.PathAndQuery.Trim("/"c)}</title>"
+    End Function
+
+    <Fact>
+    Public Sub TabsAreAddedActivatedTitledAndClosed()
+        TestHost.Run(
+            Sub()
+                Using Server As New TestServer(Sub(C) TestServer.Reply(C, Titled(C)))
+                    Dim Tabs = NewHost()
+                    Tabs.CreateTab(Server.Url & "a", True)
+                    Tabs.CreateTab(Server.Url & "b", True)
+                    Dim A = Tabs.TabItems(0), B = Tabs.TabItems(1)
+                    Assert.True(TestHost.WaitFor(Function() A.Text = "Page a" And B.Text = "Page b"), $"{A.Text}, {B.Text}")
+                    Assert.Same(B, Tabs.ActiveTab)
+                    A.Active = True
+                    Assert.Same(A, Tabs.ActiveTab)
+                    Assert.False(B.Active)
+                    Assert.Equal(Server.Url & "a", Box(Tabs).Text)
+                    Tabs.CloseTab(A)
+                    Assert.Same(B, Tabs.ActiveTab)
+                    Assert.Same(B, Tabs.TabItems.Single)
+                    Assert.True(A.Browser.IsDisposed)
+                    Assert.Equal(Server.Url & "b", Box(Tabs).Text)
+                    Tabs.CloseTab(B)
+                    Assert.Null(Tabs.ActiveTab)
+                    Assert.Equal("", Box(Tabs).Text)
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub PopupOpensInNewActiveTab()
+        TestHost.Run(
+            Sub()
+                Using Server As New TestServer(Sub(C) TestServer.Reply(C, Titled(C)))
+                    Dim Tabs = NewHost()
+                    Dim View As CEFView = Nothing
+                    Tabs.CreateTab(True, View)
+                    TestHost.Go(View, Server.Url & "a")
+                    View.ExecuteAsync($"window.open('{Server.Url}b')")
+                    Assert.True(TestHost.WaitFor(Function() Tabs.TabItems.Count = 2 AndAlso Tabs.TabItems(1).Text = "Page b"))
+                    Assert.Same(Tabs.TabItems(1), Tabs.ActiveTab)
+                    Assert.Equal(Server.Url & "b", Tabs.ActiveTab.Browser.Address)
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AddressBoxNavigatesActiveViewAndShowsItsAddress()
+        TestHost.Run(
+            Sub()
+                Using Server As New TestServer(Sub(C) TestServer.Reply(C, Titled(C)))
+                    Dim Tabs = NewHost()
+                    Dim View As CEFView = Nothing
+                    Tabs.CreateTab(True, View)
+                    TestHost.Go(View, Server.Url & "a")
+                    Assert.Equal(Server.Url & "a", Box(Tabs).Text)
+                    ' An address without its scheme, then words, which go to the search address.
+                    Enter(Tabs, Server.Url.Substring(7) & "b")
+                    Assert.True(TestHost.WaitFor(Function() View.Address = Server.Url & "b" And Box(Tabs).Text = View.Address), Box(Tabs).Text)
+                    Nav(Tabs).SearchUrl = Server.Url & "find?q={0}"
+                    Enter(Tabs, "two words")
+                    Assert.True(TestHost.WaitFor(Function() View.Address = Server.Url & "find?q=two%20words"), View.Address)
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub BackAndForwardFollowHistory()
+        TestHost.Run(
+            Sub()
+                Using Server As New TestServer(Sub(C) TestServer.Reply(C, Titled(C)))
+                    Dim Tabs = NewHost()
+                    Dim View As CEFView = Nothing
+                    Tabs.CreateTab(True, View)
+                    For Each Page In {"a", "b", "c"}
+                        TestHost.Go(View, Server.Url & Page)
+                    Next
+                    Dim Back = Nav(Tabs).Items.OfType(Of ToolStripSplitButton).First, Forward = Nav(Tabs).Items.OfType(Of ToolStripSplitButton).Last
+                    Back.ShowDropDown()
+                    Assert.Equal({"Page b", "Page a"}, Back.DropDownItems.Cast(Of ToolStripItem).Select(Function(I) I.Text))
+                    Back.DropDownItems(1).PerformClick()
+                    Assert.True(TestHost.WaitFor(Function() Box(Tabs).Text = Server.Url & "a"), Box(Tabs).Text)
+                    Forward.PerformButtonClick()
+                    Assert.True(TestHost.WaitFor(Function() Box(Tabs).Text = Server.Url & "b"), Box(Tabs).Text)
+                    Forward.ShowDropDown()
+                    Assert.Equal({"Page c"}, Forward.DropDownItems.Cast(Of ToolStripItem).Select(Function(I) I.Text))
+                    Forward.DropDownItems(0).PerformClick()
+                    Assert.True(TestHost.WaitFor(Function() View.Address = Server.Url & "c"), View.Address)
+                    Back.PerformButtonClick()
+                    Assert.True(TestHost.WaitFor(Function() View.Address = Server.Url & "b"), View.Address)
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SuggestionsComeFromVisitedPagesAndSuggestionServer()
+        Dim Probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        Probe.Start()
+        Dim Port = CType(Probe.LocalEndpoint, IPEndPoint).Port
+        Probe.Stop()
+        Dim Words = IO.Path.GetTempFileName()
+        IO.File.WriteAllLines(Words, {"hello", "world", "help"})
+        Dim Suggest = SuggestServer.Program.Start(Port, Words)
+        Try
+            TestHost.Run(
+                Sub()
+                    CSNavStrip.SuggestUrl = $"http://127.0.0.1:{Port}/?hl={{0}}&q="
+                    Utilities.AutoUrlItems = New List(Of AutoUrlItem) From {
+                        New AutoUrlItem With {.Title = "Helpdesk", .Url = "http://desk.test/", .Search = "helpdesk http://desk.test/"},
+                        New AutoUrlItem With {.Title = "Other", .Url = "http://other.test/", .Search = "other http://other.test/"}}
+                    Dim Tabs = NewHost()
+                    Dim Url = Box(Tabs)
+                    Nav(Tabs).SearchUrl = "http://search.test/?q={0}"
+                    Dim Txt = Url.Control.Controls.OfType(Of TextBox).First
+                    Txt.Focus()
+                    Assert.True(TestHost.WaitFor(Function() Txt.Focused, 5000))
+                    Txt.Text = "Hel"
+                    Dim Men As ContextMenuStrip = GetType(UrlTextbox).GetField("_Men", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Url)
+                    Assert.True(TestHost.WaitFor(Function() Men.Visible And Men.Items.Count = 3), Men.Items.Count.ToString)
+                    Assert.Equal({"Helpdesk" & vbLf & "http://desk.test/", "hello" & vbLf & "http://search.test/?q=hello", "help" & vbLf & "http://search.test/?q=help"},
+                                 Men.Items.Cast(Of ToolStripItem).Select(Function(I) I.Text))
+                End Sub)
+        Finally
+            Suggest.Close()
+            IO.File.Delete(Words)
+        End Try
+    End Sub
+End Class

@@ -67,11 +67,11 @@ Public Class CSCanvasRenderingContext2D
     ''' <summary>
     ''' The clip region is intersected with the current path, so each call can only shrink it.
     ''' </summary>
-    Public Sub clip(Optional fillRule As String = "nonZero")
+    Public Sub clip(Optional fillRule As String = "nonzero")
         MyBase.Exec(String.Format(".clip('{0}')", fillRule))
     End Sub
 
-    Public Sub clip(path As CSPath2D, Optional fillRule As String = "nonZero")
+    Public Sub clip(path As CSPath2D, Optional fillRule As String = "nonzero")
         MyBase.Exec(String.Format(".clip({0},'{1}')", path.JSRef, fillRule))
     End Sub
 
@@ -203,11 +203,11 @@ Public Class CSCanvasRenderingContext2D
         Exec(String.Format(".ellipse({0},{1},{2},{3},{4},{5},{6},{7})", x, y, radiusX, radiusY, rotation, startAngle, endAngle, Utilities.ToJS(counterclockwise)))
     End Sub
 
-    Public Sub fill(Optional fillRule As String = "nonZero")
+    Public Sub fill(Optional fillRule As String = "nonzero")
         MyBase.Exec(String.Format(".fill('{0}')", fillRule))
     End Sub
 
-    Public Sub fill(path As CSPath2D, Optional fillRule As String = "nonZero")
+    Public Sub fill(path As CSPath2D, Optional fillRule As String = "nonzero")
         MyBase.Exec(String.Format(".fill({0},'{1}')", path.JSRef, fillRule))
     End Sub
 
@@ -313,11 +313,11 @@ Public Class CSCanvasRenderingContext2D
     ''' <summary>
     ''' The result comes back from the page through Eval before CBool converts it.
     ''' </summary>
-    Public Function isPointInPath(path As CSPath2D, x As Decimal, y As Decimal, Optional fillRule As String = "nonZero") As Boolean
+    Public Function isPointInPath(path As CSPath2D, x As Decimal, y As Decimal, Optional fillRule As String = "nonzero") As Boolean
         Return CBool(Eval(String.Format(".isPointInPath({0},{1},{2},'{3}')", path.JSRef, x, y, fillRule)))
     End Function
 
-    Public Function isPointInPath(x As Decimal, y As Decimal, Optional fillRule As String = "nonZero") As Boolean
+    Public Function isPointInPath(x As Decimal, y As Decimal, Optional fillRule As String = "nonzero") As Boolean
         Return CBool(MyBase.Eval(String.Format(".isPointInPath({0},{1},'{2}')", x, y, fillRule)))
     End Function
 

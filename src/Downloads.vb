@@ -197,8 +197,9 @@ Public Class DownloadBtn
     End Sub
 
     Private Function Remain(Fraction As Double) As String
-        ' Projects total time from elapsed time; Fraction must be above zero. Example: 30 s at
-        ' 0.25 gives 120 s in total, so 90 s remain ("00:01:30").
+        ' Projects total time from elapsed time; with nothing received yet or no total known there
+        ' is no estimate. Example: 30 s at 0.25 gives 120 s in total, so 90 s remain ("00:01:30").
+        If Not (Fraction > 0 And Fraction <= 1) Then Return ""
         Dim Secs As Double = Now.Subtract(Start).TotalSeconds / Fraction
         Return New TimeSpan(0, 0, Secs * (1 - Fraction)).ToString
     End Function

@@ -26,18 +26,19 @@ End Class
 Public Class CSImageData : Inherits CSScript
     Public ReadOnly Property height As Integer
         Get
-            Return get_Dec("height")
+            Return Dec("height")
         End Get
     End Property
 
     Public ReadOnly Property width As Integer
         Get
-            Return get_Dec("width")
+            Return Dec("width")
         End Get
     End Property
 
     Public ReadOnly Property data As Byte()
         Get
+            Return Obj(Of Byte())("JSON.stringify(Array.from($0.data))")
         End Get
     End Property
 
@@ -58,7 +59,7 @@ Public Class CSPath2D : Inherits CSScript
 
 
     Public Sub addPath(ByVal path As CSPath2D)
-        Exec($".addPath('{path.JSRef}')")
+        Exec($".addPath({path.JSRef})")
     End Sub
 
     ''' <summary>
@@ -109,7 +110,7 @@ Public Class CSPath2D : Inherits CSScript
 End Class
 
 ''' <summary>
-''' Each property calls get_Dec on every read; no values are cached.
+''' Each property reads Dec on every read; no values are cached.
 ''' </summary>
 Public Class CSTextMetrics : Inherits CSScript
     ''' <summary>
@@ -117,25 +118,25 @@ Public Class CSTextMetrics : Inherits CSScript
     ''' </summary>
     Public ReadOnly Property actualBoundingBoxAscent As Decimal
         Get
-            Return get_Dec("actualBoundingBoxAscent")
+            Return Dec("actualBoundingBoxAscent")
         End Get
     End Property
 
     Public ReadOnly Property actualBoundingBoxDescent As Decimal
         Get
-            Return get_Dec("actualBoundingBoxDescent")
+            Return Dec("actualBoundingBoxDescent")
         End Get
     End Property
 
     Public ReadOnly Property actualBoundingBoxLeft As Decimal
         Get
-            Return get_Dec("actualBoundingBoxLeft")
+            Return Dec("actualBoundingBoxLeft")
         End Get
     End Property
 
     Public ReadOnly Property actualBoundingBoxRight As Decimal
         Get
-            Return get_Dec("actualBoundingBoxRight")
+            Return Dec("actualBoundingBoxRight")
         End Get
     End Property
 
@@ -144,43 +145,43 @@ Public Class CSTextMetrics : Inherits CSScript
     ''' </summary>
     Public ReadOnly Property alphabeticBaseline As Decimal
         Get
-            Return get_Dec("alphabeticBaseline")
+            Return Dec("alphabeticBaseline")
         End Get
     End Property
 
     Public ReadOnly Property emHeightAscent As Decimal
         Get
-            Return get_Dec("emHeightAscent")
+            Return Dec("emHeightAscent")
         End Get
     End Property
 
     Public ReadOnly Property emHeightDescent As Decimal
         Get
-            Return get_Dec("emHeightDescent")
+            Return Dec("emHeightDescent")
         End Get
     End Property
 
     Public ReadOnly Property fontBoundingBoxAscent As Decimal
         Get
-            Return get_Dec("fontBoundingBoxAscent")
+            Return Dec("fontBoundingBoxAscent")
         End Get
     End Property
 
     Public ReadOnly Property fontBoundingBoxDescent As Decimal
         Get
-            Return get_Dec("fontBoundingBoxDescent")
+            Return Dec("fontBoundingBoxDescent")
         End Get
     End Property
 
     Public ReadOnly Property hangingBaseline As Decimal
         Get
-            Return get_Dec("hangingBaseline")
+            Return Dec("hangingBaseline")
         End Get
     End Property
 
     Public ReadOnly Property ideographicBaseline As Decimal
         Get
-            Return get_Dec("ideographicBaseline")
+            Return Dec("ideographicBaseline")
         End Get
     End Property
 
@@ -189,7 +190,7 @@ Public Class CSTextMetrics : Inherits CSScript
     ''' </summary>
     Public ReadOnly Property width As Decimal
         Get
-            Return get_Dec("width")
+            Return Dec("width")
         End Get
     End Property
 

@@ -1,0 +1,115 @@
+Imports System.IO
+
+''' <summary>The browser view CEFView: its page events, find in page, downloads and pop-ups.</summary>
+Public Class ViewTests
+    <Fact>
+    Public Sub LoadRaisesAddressTitleAndIcon()
+        Using Server As New TestServer(
+            Sub(C)
+                If C.Request.Url.AbsolutePath = "/red.png" Then
+                    Using Red As New Bitmap(16, 16), Paint = Graphics.FromImage(Red), Stream As New MemoryStream
+                        Paint.Clear(Color.Red)
+                        Red.Save(Stream, Imaging.ImageFormat.Png)
+                        C.Response.ContentType = "image/png"
+                        C.Response.OutputStream.Write(Stream.ToArray, 0, Stream.Length)
+                    End Using
+                Else
+                    TestServer.Reply(C, "<html><head><title>Hello</title><link rel='shortcut icon' href=/red.png></head><body>x</body></html>")
+                End If
+            End Sub)
+            TestHost.Run(
+                Sub()
+                    Dim View = TestHost.NewView(Of CEFView)()
+                    TestHost.Load(View, "<p>blank</p>")
+                    Dim Address = "", Title = "", Icons = 0
+                    AddHandler View.AddressChanged, Sub(sender, A) Address = A
+                    AddHandler View.TitleChanged, Sub(Browser, T) Title = T
+                    AddHandler View.FaviconChanged, Sub(sender, e) Icons += 1
+                    TestHost.Go(View, Server.Url)
+                    Assert.True(TestHost.WaitFor(Function() Title = "Hello" AndAlso CType(View.Favicon, Bitmap).GetPixel(12, 12).ToArgb = Color.Red.ToArgb))
+                    Assert.True(Icons > 0)
+                    Assert.Equal(Server.Url, Address)
+                    Assert.Equal(Server.Url, View.Address)
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FindShowsCountInBar()
+        TestHost.Run(
+            Sub()
+                Dim View = TestHost.NewView(Of CEFView)()
+                TestHost.Load(View, "<p>apple pie, apple tart, Apple cake</p>")
+                Dim Bar = View.Controls.OfType(Of SearchBar).Single
+                View.ShowSearch()
+                Assert.True(Bar.Visible)
+                Dim Count = Function(Text As String) TestHost.WaitFor(Function() Bar.Items("LblCount").Text = Text)
+                View.Find("apple", False)
+                Assert.True(Count("1/3"))
+                View.FindNext()
+                Assert.True(Count("2/3"))
+                View.FindPrevious()
+                Assert.True(Count("1/3"))
+                View.Find("Apple", True)
+                Assert.True(Count("1/1"))
+                View.HideSearch()
+                Assert.False(Bar.Visible)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DownloadCompletesInBar()
+        ' Sent in chunks with no length, so the bar shows the progress of a download of unknown size.
+        Dim Release As New Threading.ManualResetEventSlim
+        Dim Bytes = Enumerable.Repeat(CByte(7), 2048).ToArray
+        Using Server As New TestServer(
+            Sub(C)
+                C.Response.ContentType = "application/octet-stream"
+                C.Response.AddHeader("Content-Disposition", "attachment; filename=data.bin")
+                C.Response.SendChunked = True
+                C.Response.OutputStream.Write(Bytes, 0, Bytes.Length)
+                C.Response.OutputStream.Flush()
+                Release.Wait(20000)
+                C.Response.OutputStream.Write(Bytes, 0, Bytes.Length)
+            End Sub)
+            TestHost.Run(
+                Sub()
+                    Dim View = TestHost.NewView(Of CEFView)()
+                    TestHost.Load(View, "<p>downloads</p>")
+                    Dim Bar = View.Controls.OfType(Of DownloadBar).Single
+                    Dim Done = ""
+                    AddHandler Bar.DownloadProgress, Sub(Item As CefSharp.DownloadItem, ByRef Cancel As Boolean) If Item.IsComplete Then Done = Item.FullPath
+                    Dim Shown = Function(Text As String) TestHost.WaitFor(Function() Bar.Items.OfType(Of DownloadBtn).Any(Function(B) B.Text.Contains(Text)), 30000)
+                    View.Navigate(Server.Url & "data.bin")
+                    Assert.True(Shown(" Mb - "))
+                    Assert.True(Bar.Visible)
+                    Release.Set()
+                    Assert.True(Shown("Mb - Complete") And TestHost.WaitFor(Function() Done > ""))
+                    Assert.Equal(4096, File.ReadAllBytes(Done).Length)
+                    File.Delete(Done)
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PopupGoesToNewWindowRequested()
+        TestHost.Run(
+            Sub()
+                Dim View = TestHost.NewView(Of CEFView)()
+                TestHost.Load(View, "<p>opener</p>")
+                Dim Url = "", Target = ""
+                Dim Popup As CEFView = Nothing
+                AddHandler View.NewWindowRequested,
+                    Sub(U As String, T As String, ByRef NewBrowser As CEFView, ByRef Cancel As Boolean)
+                        Url = U : Target = T
+                        Popup = TestHost.NewView(Of CEFView)()
+                        NewBrowser = Popup
+                    End Sub
+                Dim Page = View.Url.AbsoluteUri & "#second"
+                View.ExecuteAsync($"window.open('{Page}','second')")
+                Assert.True(TestHost.WaitFor(Function() Target = "second"))
+                Assert.Equal(Page, Url)
+                Assert.True(TestHost.WaitFor(Function() Popup.Address = Page, 30000))
+            End Sub)
+    End Sub
+End Class

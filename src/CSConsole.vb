@@ -1,12 +1,8 @@
-Public Class CSConsole
-    Inherits CSScript
+Partial Public Class CSConsole
 #Region "Constructors"
     ''' <summary>
-    ''' Adds no members of its own; everything it can do comes from CSScript.
+    ''' Its constructor and log are in CSInterop.vb; everything else comes from CSScript.
     ''' </summary>
-    Friend Sub New(Browser As DOMBase)
-        MyBase.New(Browser)
-    End Sub
 
 #End Region
 

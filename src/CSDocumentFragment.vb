@@ -1,13 +1,9 @@
-Public Class CSDocumentFragment
-    Inherits CSElement
+Partial Public Class CSDocumentFragment
 #Region "Constructors"
     ''' <summary>
     ''' CSRange creates these from its cloneContents, extractContents and createContextualFragment
     ''' results.
     ''' </summary>
-    Public Sub New(Browser As DOMBase)
-        MyBase.New(Browser)
-    End Sub
 
 #End Region
 

@@ -4,7 +4,7 @@ Imports System.ComponentModel
 ''' <summary>
 ''' Wraps the page's console object; only log is exposed.
 ''' </summary>
-Public Class CSConsole
+Partial Public Class CSConsole
     Inherits CSScript
 
     ''' <summary>
@@ -134,7 +134,7 @@ Public Class CSMutationList
     Private ReadOnly Iterator Property Enumerator As IEnumerator(Of CSMutationRecord)
         Get
             For I = 0 To Me.length - 1
-                Yield DOMHost.NewMutationRecord(JSRef & "[" & I & "]")
+                Yield DOMHost.NewMutationRecord("=" & JSRef & "[" & I & "]")
             Next
         End Get
     End Property
@@ -254,10 +254,10 @@ Public Class CSImage
 
     Public Property isMap As Boolean
         Get
-            Return Me("isMap")
+            Return Bool("isMap")
         End Get
         Set(value As Boolean)
-            Me("isMap") = value
+            Bool("isMap") = value
         End Set
     End Property
 
@@ -338,13 +338,13 @@ Public Class CSImage
 
     Public ReadOnly Property x As Boolean
         Get
-            Return Me("x")
+            Return Bool("x")
         End Get
     End Property
 
     Public ReadOnly Property y As Boolean
         Get
-            Return Me("y")
+            Return Bool("y")
         End Get
     End Property
 End Class

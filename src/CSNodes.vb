@@ -117,7 +117,7 @@ Public Class CSAttribute
 
     ReadOnly Property ownerElement As CSHTMLElement
         Get
-            Return DOMHost.NewElement("=ownerElement")
+            Return DOMHost.NewElement($"={JSRef}.ownerElement")
         End Get
     End Property
 
@@ -196,7 +196,7 @@ Public Class CSEvaluateList
     End Sub
 
 End Class
-Public Class CSDocumentFragment
+Partial Public Class CSDocumentFragment
     Inherits CSNode
 
     Public Sub append(ByVal DOMString As String)
@@ -206,7 +206,7 @@ Public Class CSDocumentFragment
     End Sub
     ReadOnly Property childElementCount As Integer
         Get
-            Return [Int](".childElementCount")
+            Return [Int]("childElementCount")
         End Get
     End Property
     ReadOnly Property Children As CSHTMLList
@@ -385,7 +385,7 @@ Public Class CSOptionList
 
     ReadOnly Property namedItem(ByVal Id As String) As CSHTMLElement
         Get
-            Return DOMHost.NewElement($"={JSRef}.namedItem({Id})")
+            Return DOMHost.NewElement($"={JSRef}.namedItem('{Id}')")
         End Get
     End Property
     Friend Sub New(ByVal browser As DOMBase)
@@ -397,18 +397,18 @@ Public Class CSOption
     Inherits CSHTMLElement
     Property defaultSelected As Boolean
         Get
-            Return Me("defaultSelected")
+            Return Bool("defaultSelected")
         End Get
         Set(ByVal value As Boolean)
-            Me("defaultSelected") = value
+            Bool("defaultSelected") = value
         End Set
     End Property
     Property disabled As Boolean
         Get
-            Return Me("disabled")
+            Return Bool("disabled")
         End Get
         Set(ByVal value As Boolean)
-            Me("disabled") = value
+            Bool("disabled") = value
         End Set
     End Property
     ReadOnly Property form As CSForm
@@ -431,10 +431,10 @@ Public Class CSOption
     End Sub
     Property selected As Boolean
         Get
-            Return Me("selected")
+            Return Bool("selected")
         End Get
         Set(ByVal value As Boolean)
-            Me("selected") = value
+            Bool("selected") = value
         End Set
     End Property
     Property text As String
@@ -667,10 +667,10 @@ Public Class CSInput
     Inherits CSHTMLElement
     Property [readOnly] As Boolean
         Get
-            Return (Me("readOnly"))
+            Return (Bool("readOnly"))
         End Get
         Set(ByVal value As Boolean)
-            Me("readOnly") = value
+            Bool("readOnly") = value
         End Set
     End Property
     Sub [select]()
@@ -703,34 +703,34 @@ Public Class CSInput
     End Property
     Property AutoFocus As Boolean
         Get
-            Return Me("autofocus")
+            Return Bool("autofocus")
         End Get
         Set(ByVal value As Boolean)
-            Me("autofocus") = value
+            Bool("autofocus") = value
         End Set
     End Property
     Property Checked As Boolean
         Get
-            Return Me("checked")
+            Return Bool("checked")
         End Get
         Set(ByVal value As Boolean)
-            Me("checked") = value
+            Bool("checked") = value
         End Set
     End Property
     Property DefaultChecked As Boolean
         Get
-            Return Me("defaultChecked")
+            Return Bool("defaultChecked")
         End Get
         Set(ByVal value As Boolean)
-            Me("defaultChecked") = value
+            Bool("defaultChecked") = value
         End Set
     End Property
     Property Disabled As Boolean
         Get
-            Return Me("disabled")
+            Return Bool("disabled")
         End Get
         Set(ByVal value As Boolean)
-            Me("disabled") = value
+            Bool("disabled") = value
         End Set
     End Property
 
@@ -756,7 +756,7 @@ Public Class CSInput
             ' lastModified, which Obj turns into CSFileList values. A comma follows each
             ' object, and the last one is cut off only when there is at least one file. Two
             ' files give "[{...},{...}]", and no files give "[]".
-            Dim Script = "h='[';for(let x of $0.files){h+='{""name"":""'+x.name+'"",""size"":'+x.size+',""type"":""'+x.type+'"",""lastModified"":'+x.lastModified+'},'}if(this.files.length){h=h.substring(0,h.length-1)}h+']'"
+            Dim Script = "h='[';for(let x of $0.files){h+='{""name"":""'+x.name+'"",""size"":'+x.size+',""type"":""'+x.type+'"",""lastModified"":'+x.lastModified+'},'}if($0.files.length){h=h.substring(0,h.length-1)}h+']'"
             Return Obj(Of Utilities.CSFileList())(Script)
         End Get
     End Property
@@ -807,10 +807,10 @@ Public Class CSInput
     End Property
     Property indeterminate As Boolean
         Get
-            Return Me("indeterminate")
+            Return Bool("indeterminate")
         End Get
         Set(ByVal value As Boolean)
-            Me("indeterminate") = value
+            Bool("indeterminate") = value
         End Set
     End Property
     Property max As String
@@ -870,10 +870,10 @@ Public Class CSInput
     End Property
     Property required As Boolean
         Get
-            Return Me("required")
+            Return Bool("required")
         End Get
         Set(ByVal value As Boolean)
-            Me("required") = value
+            Bool("required") = value
         End Set
     End Property
 

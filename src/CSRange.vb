@@ -118,7 +118,7 @@ Public Class CSRange
     End Property
     Public ReadOnly Property collapsed As Boolean
         Get
-            Return Me($".collapsed")
+            Return Me("collapsed")
         End Get
     End Property
     Public ReadOnly Property commonAncestorContainer As CSNode

@@ -23,10 +23,10 @@ Public Class CSSelect
 #Region "Properites"
     Public Property disabled As Boolean
         Get
-            Return Me("disabled")
+            Return Bool("disabled")
         End Get
         Set(value As Boolean)
-            Me("disabled") = value
+            Bool("disabled") = value
         End Set
     End Property
     Public ReadOnly Property form As CSForm
@@ -46,10 +46,10 @@ Public Class CSSelect
     End Property
     Public Property multiple As Boolean
         Get
-            Return Me("multiple")
+            Return Bool("multiple")
         End Get
         Set(value As Boolean)
-            Me("multiple") = value
+            Bool("multiple") = value
         End Set
     End Property
     Public ReadOnly Property namedItem(Name As String) As CSOption
@@ -65,10 +65,10 @@ Public Class CSSelect
     End Property
     Public Property required As Boolean
         Get
-            Return Me("required")
+            Return Bool("required")
         End Get
         Set(value As Boolean)
-            Me("required") = value
+            Bool("required") = value
         End Set
     End Property
     Public Property selectedIndex As Integer
@@ -91,10 +91,10 @@ Public Class CSSelect
 
     Public Property size As Boolean
         Get
-            Return Me("size")
+            Return Bool("size")
         End Get
         Set(value As Boolean)
-            Me("size") = value
+            Bool("size") = value
         End Set
     End Property
     Public ReadOnly Property type As String

@@ -100,14 +100,14 @@ Public Class CSWindow
 #Region "Properties"
     Public ReadOnly Property closed As Boolean
         Get
-            Return Me("closed")
+            Return Bool("closed")
         End Get
     End Property
     Public ReadOnly Property console As CSConsole
         Get
             ' A Static local in an instance member, so each window creates one console on first
             ' read and reuses it.
-            Static pConsole As New CSConsole(DOMBase)
+            Static pConsole As CSConsole = New CSConsole(DOMBase).CreateJSRef($"={JSRef}.console")
             Return pConsole
         End Get
     End Property
@@ -164,12 +164,12 @@ Public Class CSWindow
 
     Public ReadOnly Property pageOffsetX As Integer
         Get
-            Return [Int]("pageOffsetX")
+            Return [Int]("pageXOffset")
         End Get
     End Property
     Public ReadOnly Property pageOffsetY As Integer
         Get
-            Return [Int]("pageOffsetY")
+            Return [Int]("pageYOffset")
         End Get
     End Property
     Public ReadOnly Property screenX As Integer
@@ -214,7 +214,7 @@ Public Class CSWindow
 
     Public ReadOnly Property url As String
         Get
-            Return Txt("url")
+            Return Txt("location.href")
         End Get
     End Property
 

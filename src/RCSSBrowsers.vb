@@ -156,7 +156,7 @@ Public Class CSElement
   End Sub
   Public ReadOnly Property childElementCount As Integer
     Get
-      Return Int(".childElementCount")
+      Return Int("childElementCount")
     End Get
   End Property
   Public ReadOnly Property children As CSHTMLList
@@ -277,7 +277,7 @@ Public Class CSElement
     End Get
   End Property
   Public Function matches(selector As String) As Boolean
-    Return DirectCast(Me, CSScript)($".matches('{selector}')")
+    Return DirectCast(Me, CSScript)($"matches('{selector}')")
   End Function
   Public Property name As String
     Get
@@ -599,7 +599,7 @@ Public Class CSNode
 
   Public ReadOnly Property ownerDocument As CSDocument
     Get
-      Return DOMHost.NewDocument($".ownerDocument")
+      Return DOMHost.NewDocument($"={JSRef}.ownerDocument")
     End Get
   End Property
 

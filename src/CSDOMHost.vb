@@ -23,6 +23,7 @@ Friend Class CSDOMHost
     Private Events As New Dictionary(Of String, [Delegate])
     Private WithEvents TmrClean As New Windows.Forms.Timer
     Private Task1 As New WaitTask(Nothing)
+    Private Connecting As Task = Task.FromResult(True)
     Private WithEvents Browser As ChromiumWebBrowser
     ''' <summary>
     ''' Ref pre-increments, so the first id after a reset is 1000, then 1001, and so on.
@@ -72,6 +73,8 @@ Friend Class CSDOMHost
         DOMBase.LogEvent("Address Changed")
     End Sub
     Private Sub Browser_FrameLoadEnd(sender As Object, e As FrameLoadEndEventArgs) Handles Browser.FrameLoadEnd
+        ' A frame's loading event (raised once its page script ran) comes before its complete event.
+        Task.WaitAny({Connecting}, 5000)
         Dim Id As Long = e.Frame.Identifier
         Dim Args = WindowArgs(e.Frame)
         If e.Frame.IsMain Then
@@ -110,10 +113,10 @@ Friend Class CSDOMHost
         If DOMBase.AddFrame(Id, ParentId) Then
             Dim Args = WindowArgs(Frame)
             Dim Task = Frame.EvaluateScriptAsync(My.Resources.DOM_Frame_min.Replace("{id}", Id))
-            Task.ContinueWith(Sub()
+            Connecting = Threading.Tasks.Task.WhenAll(Connecting, Task.ContinueWith(Sub()
                                   If Task.IsFaulted Then DOMBase.LogEvent(Task.Exception.Message)
                                   DOMBase.BeginInvoke(Sub() DOMBase.RaiseFrameLoading(Id, ParentId, Args))
-                              End Sub)
+                              End Sub))
         End If
     End Sub
     Friend Sub ConnectHostToMain(Frame As IFrame)
@@ -122,7 +125,7 @@ Friend Class CSDOMHost
         DOMBase.AddFrame(Id, 0)
         Dim Args = WindowArgs(Frame)
         Dim Task = Frame.EvaluateScriptAsync(My.Resources.DOM_Main_min.Replace("{id}", Id))  'This jumps back to new thread
-        Task.ContinueWith(Sub()
+        Connecting = Threading.Tasks.Task.WhenAll(Connecting, Task.ContinueWith(Sub()
                               If Task.IsFaulted Then
                                   DOMBase.LogEvent(Task.Exception.Message)
                                   IsDOMConnected = False
@@ -135,7 +138,7 @@ Friend Class CSDOMHost
                               ' The continuation runs on a worker thread, so the event is raised
                               ' through BeginInvoke.
                               DOMBase.BeginInvoke(Sub() DOMBase.RaiseDocumentLoading(Id, Args))
-                          End Sub)
+                          End Sub))
     End Sub
     Friend Sub DeferLayout()
         DeferDOM = True
@@ -301,8 +304,8 @@ Friend Class CSDOMHost
     Friend Function NewNode(Script As String) As CSNode
         Dim Id = Ref
         Dim RefName = $"DOM.Ref[{Id}]"
-        ' The result is nodeType as text. "1" is an element, "2" is an attribute, and "null" means
-        ' the script produced no node.
+        ' The result is nodeType as text. "1" is an element, "2" is an attribute, and "" (reading
+        ' nodeType of null throws, and a failed script gives "") means the script produced no node.
         Dim NodeType = EvaluateSync($"{RefName}{Script};{RefName}.nodeType")
         Select Case NodeType
             Case "1"
@@ -311,7 +314,7 @@ Friend Class CSDOMHost
                 Return NewElement(TagName, Id)
             Case "2"
                 Return New CSAttribute(DOMBase, Id)
-            Case "null"
+            Case "null", ""
                 Return Nothing
             Case Else
                 Return New CSNode(DOMBase, Id)

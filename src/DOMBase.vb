@@ -75,7 +75,7 @@ Public Class DOMBase
     Private Sub Browser_FrameLoadEnd(sender As Object, e As FrameLoadEndEventArgs) Handles Browser.FrameLoadEnd
         If e.HttpStatusCode > 0 And e.HttpStatusCode <> 200 Then
             e.Frame.ExecuteJavaScriptAsync(
-                String.Format("document.body.innerHTML='<style>*{{font-family:sans-serif}}</style><div style=padding:10%><h2>This page isn&apos;t working</h2><h4>{0}</h4></h3>Error Code: {1}</h3></div>'",
+                String.Format("document.body.innerHTML='<style>*{{font-family:sans-serif}}</style><div style=padding:10%><h2>This page isn&apos;t working</h2><h4>{0}</h4><h3>Error Code: {1}</h3></div>'",
                 Net.WebUtility.HtmlEncode(e.Url).Replace("\", "\\").Replace(vbCr, "\r").Replace(vbLf, "\n"),
                 e.HttpStatusCode),
                 "about:blank")

@@ -84,7 +84,10 @@ Public Class CSTabButton
 		' draws it in the strip's back colour first, then the border over it, to soften the
 		' clipped edge. The radius stays at least 1: an arc of size 0 is invalid.
 		SmoothPath = Utilities.TabPath(New Size(Size.Width + 1, Size.Height + 1), Math.Max(BorderRadius - 2, 1))
-		Btn.Region = New Region(SmoothPath)
+		' The region is made from a closed copy: Mono's GDI+ fills no area for an open figure.
+		Dim Shape = CType(SmoothPath.Clone(), Drawing2D.GraphicsPath)
+		Shape.CloseFigure()
+		Btn.Region = New Region(Shape)
 	End Sub
 	Private Sub Lbl_Click(sender As Object, e As EventArgs) Handles Lbl.Click
 		Owner.CloseTab((Me))

@@ -157,7 +157,7 @@ Partial Public Class CSTabStrip
 
     Public Sub SetActive(Tab As CSTabButton)
         If Tab IsNot Nothing Then Tab.Web.BringToFront()
-        If _ActiveTab IsNot Nothing Then _ActiveTab.Active = False
+        If _ActiveTab IsNot Nothing AndAlso _ActiveTab IsNot Tab Then _ActiveTab.Active = False
         If NavView IsNot Nothing Then
             If Tab Is Nothing Then
                 NavView.SetBrowser(Nothing)

@@ -14,8 +14,10 @@ Public Class AutoFill
 
   Private ReadOnly Property AutoDlg() As AutoFillDlg
     Get
-      ' Static makes one dialog per AutoFill instance, created on first use and then reused.
+      ' Static makes one dialog per AutoFill instance, created on first use and then reused; it
+      ' is made again once disposed, as it is when the form that owned it closes.
       Static adlg As New AutoFillDlg
+      If adlg.IsDisposed Then adlg = New AutoFillDlg
       Return adlg
     End Get
   End Property
@@ -65,10 +67,9 @@ Public Class AutoFill
   End Sub
 
   Public Sub AttachBrowser(Browser As DOMBase)
-    If Not Browser.IsLoading Then
-      Web = Browser
-      AttachActiveDocument()
-    End If
+    ' Web is kept while the page loads too, so that its DocumentComplete attaches the document.
+    Web = Browser
+    If Not Browser.IsLoading AndAlso Browser.window IsNot Nothing Then AttachActiveDocument()
   End Sub
 
   Friend Sub AttachElement(Elem As CSHTMLElement)
@@ -226,11 +227,12 @@ Public Class AutoFill
         ' one event.
         If Not IgnoreInput Then GetRevertInput() : FilterAutoList(Elm.value)
         IgnoreInput = False
+        ' The login is captured as it is typed: a read on Enter comes after the page has gone.
+        GetCurrentInput()
       Case "mousedown"
         If AutoMenu.Visible Then AutoMenu.Hide() Else FilterAutoList("")
       Case "keydown"
         Select Case e.keyCode
-          Case Keys.Return : GetCurrentInput()
           Case Keys.Tab : AutoMenu.Hide()
           Case Keys.Escape : RevertInputValues() : AutoMenu.Hide()
           Case Keys.Down, Keys.Up : SelectAutoMenu(e.keyCode)
@@ -245,7 +247,7 @@ Public Class AutoFill
       ' In the dialog, the password box filters by password and the user box by user name.
       If Box.Name = "TxtPass" And GetPassword(Item).Contains(Text) Then
         AddMenu(Item)
-      ElseIf Item.UserValue.Contains(Text) Then
+      ElseIf Box.Name <> "TxtPass" And Item.UserValue.Contains(Text) Then
         AddMenu(Item)
       End If
     Next

@@ -539,7 +539,7 @@ Public Module Utilities
     Friend Function IsAutoInput(Elem As CSHTMLElement) As Boolean
         ' This is a substring test. It is true for "text", "email" and "password", and also for an
         ' empty type or fragments such as "mail".
-        Return "textemailpassword".Contains(Elem("type"))
+        Return "textemailpassword".Contains(Elem.Txt("type"))
     End Function
 
     ''' <summary>
@@ -597,6 +597,27 @@ Public Module Utilities
         Else
             Return ""
         End If
+    End Function
+
+    ''' <summary>
+    ''' The password of an AutoFillItem is kept as Encrypter made it; both stay plain while unset.
+    ''' </summary>
+    Public Function GetPassword(Item As AutoFillItem) As String
+        If Decrypter Is Nothing Or Item.PassValue = "" Then Return If(Item.PassValue, "")
+        Return Decrypter(Item.PassValue)
+    End Function
+
+    Public Sub SetPassword(ByRef Item As AutoFillItem, Value As String)
+        If Encrypter Is Nothing Or Value = "" Then Item.PassValue = Value Else Item.PassValue = Encrypter(Value)
+    End Sub
+
+    Public Function ToDots(Text As String) As String
+        Return New String(ChrW(&H2022), Len(Text))
+    End Function
+
+    ''' <summary>The text of a saved login in AutoFill's menu: its user name.</summary>
+    Friend Function ToMenu(Item As AutoFillItem) As String
+        Return Item.UserValue
     End Function
 
 End Module

@@ -114,7 +114,7 @@ Public Class CEFView
     Private Sub CEFView_Enter(sender As Object, e As EventArgs) Handles Me.Enter
         RaiseEvent Activated(Me, e)
         RaiseEvent DOMActivated(Me)
-        Instance.InstanceAuto.AttachBrowser(Me)
+        If window IsNot Nothing Then Instance.InstanceAuto.AttachBrowser(Me)
     End Sub
 
     Private Sub CEFView_Leave(sender As Object, e As EventArgs) Handles Me.Leave

@@ -20,8 +20,13 @@ Public Module Program
         Listener.Start()
         Task.Run(Sub()
                      While Listener.IsListening
+                         Dim Context As HttpListenerContext
                          Try
-                             Dim Context = Listener.GetContext()
+                             Context = Listener.GetContext()
+                         Catch
+                             Exit While ' closed
+                         End Try
+                         Try
                              Dim Bytes = Text.Encoding.UTF8.GetBytes(Answer(If(Context.Request.QueryString("q"), ""), Words))
                              Context.Response.ContentType = "application/json; charset=utf-8"
                              Context.Response.OutputStream.Write(Bytes, 0, Bytes.Length)

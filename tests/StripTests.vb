@@ -51,6 +51,8 @@ Public Class StripTests
                     A.Active = True
                     Assert.Same(A, Tabs.ActiveTab)
                     Assert.False(B.Active)
+                    A.Active = True ' again, as its view's focus does
+                    Assert.True(A.Active)
                     Assert.Equal(Server.Url & "a", Box(Tabs).Text)
                     Tabs.CloseTab(A)
                     Assert.Same(B, Tabs.ActiveTab)
@@ -161,5 +163,48 @@ Public Class StripTests
             Suggest.Close()
             IO.File.Delete(Words)
         End Try
+    End Sub
+
+    <Runtime.InteropServices.DllImport("libX11.so.6")>
+    Private Shared Function XOpenDisplay(Name As IntPtr) As IntPtr
+    End Function
+    <Runtime.InteropServices.DllImport("libX11.so.6")>
+    Private Shared Function XCloseDisplay(Display As IntPtr) As Integer
+    End Function
+    <Runtime.InteropServices.DllImport("libXtst.so.6")>
+    Private Shared Function XTestFakeButtonEvent(Display As IntPtr, Button As Integer, Press As Boolean, Delay As IntPtr) As Integer
+    End Function
+
+    ''' <summary>Presses or releases the left button of the virtual display's pointer, as a person does.</summary>
+    Private Shared Sub LeftButton(Press As Boolean)
+        Dim Display = XOpenDisplay(IntPtr.Zero)
+        XTestFakeButtonEvent(Display, 1, Press, IntPtr.Zero)
+        XCloseDisplay(Display)
+    End Sub
+
+    <Fact>
+    Public Sub ActiveTabDroppedOnFirstTakesItsPlace()
+        TestHost.Run(
+            Sub()
+                Dim Tabs = NewHost()
+                For I = 1 To 3
+                    Tabs.CreateTab(True, Nothing)
+                Next
+                Dim Order = Tabs.TabItems.ToList
+                Dim Over = Function(Tab As CSTabButton) Tabs.PointToScreen(New Point(Tab.Bounds.X + 50, Tab.Bounds.Y + 10))
+                Cursor.Position = Over(Order(2))
+                TestHost.Pump(200)
+                LeftButton(True)
+                Try
+                    Assert.True(TestHost.WaitFor(Function() Control.MouseButtons = MouseButtons.Left, 3000))
+                    ' The drag runs Mono's drag loop until the button is released.
+                    Task.Delay(1500).ContinueWith(Sub(T) LeftButton(False))
+                    Cursor.Position = Over(Order(0))
+                    Assert.True(TestHost.WaitFor(Function() Tabs.TabItems.First Is Order(2), 5000))
+                Finally
+                    LeftButton(False)
+                End Try
+                Assert.Equal({Order(2), Order(0), Order(1)}, Tabs.TabItems)
+            End Sub)
     End Sub
 End Class

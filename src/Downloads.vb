@@ -236,6 +236,7 @@ Public Class DownloadBtn
             MenCancel.Enabled = False
             MenOpen.Enabled = True
             MenFolder.Enabled = True
+            Completed = True
         Else
             Text = String.Format("{0}{1}{2} \ {3} Mb - {4}", File, vbLf, Mb(DownloadItem.ReceivedBytes), Mb(DownloadItem.TotalBytes), Remain(DownloadItem.ReceivedBytes / DownloadItem.TotalBytes))
             ImageIndex = Math.Round(DownloadItem.PercentComplete / 5)

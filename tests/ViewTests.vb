@@ -86,6 +86,8 @@ Public Class ViewTests
                     Release.Set()
                     Assert.True(Shown("Mb - Complete") And TestHost.WaitFor(Function() Done > ""))
                     Assert.Equal(4096, File.ReadAllBytes(Done).Length)
+                    Bar.BtnClose.PerformClick() ' takes the completed download off the bar
+                    Assert.False(Bar.Visible Or Bar.Items.OfType(Of DownloadBtn).Any)
                     File.Delete(Done)
                 End Sub)
         End Using

@@ -87,7 +87,7 @@ Public Class CSSelection
     Public Sub setBaseAndExtend(ByVal AnchorNode As CSNode, ByVal AnchorOffset As Integer, ByVal FocusNode As CSNode, ByVal FocusOffset As Integer)
         ' Anchor and focus may come in either order; when focus lies before anchor the
         ' selection runs backward.
-        Exec($".setBaseAndExtend({AnchorNode?.JSRef},{AnchorOffset},{FocusNode?.JSRef},{FocusOffset})")
+        Exec($".setBaseAndExtent({AnchorNode?.JSRef},{AnchorOffset},{FocusNode?.JSRef},{FocusOffset})")
     End Sub
     Public Sub setPosition(ByVal Node As CSNode, Optional ByVal Offset As Integer = 0)
         ' In the DOM, setPosition is an alias of collapse, so this forwards with the same
@@ -526,10 +526,10 @@ Public Class CSForm
     End Property
     Property encType As String
         Get
-            Return Txt("encType")
+            Return Txt("enctype")
         End Get
         Set(ByVal value As String)
-            Txt("encType") = value
+            Txt("enctype") = value
         End Set
     End Property
     ReadOnly Property length As Integer
@@ -550,10 +550,10 @@ Public Class CSForm
     End Sub
     Property noValidate As Boolean
         Get
-            Return Txt("noValidate")
+            Return Bool("noValidate")
         End Get
         Set(ByVal value As Boolean)
-            Txt("noValidate") = value
+            Bool("noValidate") = value
         End Set
     End Property
     Public Sub submit()
@@ -775,10 +775,10 @@ Public Class CSInput
     End Property
     Property formEncType As String
         Get
-            Return Txt("formEncType")
+            Return Txt("formEnctype")
         End Get
         Set(ByVal value As String)
-            Txt("formEncType") = value
+            Txt("formEnctype") = value
         End Set
     End Property
     Property formNoValidate As String

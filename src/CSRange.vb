@@ -67,7 +67,7 @@ Public Class CSRange
         Exec($".insertNode({NewNode?.JSRef})")
     End Sub
     Public Function intersectNode(RefNode As CSNode) As Boolean
-        Return CBool(Eval($".intersectNode({RefNode?.JSRef})"))
+        Return CBool(Eval($".intersectsNode({RefNode?.JSRef})"))
     End Function
     Public Function isPointInRange(RefNode As CSNode, Offset As Integer) As Boolean
         Return CBool(Eval($".isPointInRange({RefNode?.JSRef},{Offset})"))

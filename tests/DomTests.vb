@@ -134,6 +134,25 @@ Public Class DomTests
     End Sub
 
     <Fact>
+    Public Sub FormAndRangeMembersReachThePageNames()
+        TestHost.Run(Sub()
+                         Dim Doc = Page("<form id='f' enctype='text/plain' novalidate><input id='i' type='submit' formenctype='text/plain'></form><p id='p'>Hello world</p>").document
+                         Dim F As CSForm = Doc.getElementById("f")
+                         Assert.Equal("text/plain", F.encType)
+                         F.noValidate = False
+                         Assert.False(F.noValidate)
+                         Assert.Equal("text/plain", CType(Doc.getElementById("i"), CSInput).formEncType)
+                         Dim P = Doc.getElementById("p")
+                         Dim R = Doc.createRange
+                         R.selectNode(P)
+                         Assert.True(R.intersectNode(P.firstChild))
+                         Dim S = Doc.getSelection
+                         S.setBaseAndExtend(P.firstChild, 0, P.firstChild, 5)
+                         Assert.Equal("Hello", S.toString)
+                     End Sub)
+    End Sub
+
+    <Fact>
     Public Sub MutationObserverReportsChanges()
         TestHost.Run(Sub()
                          Dim View = Page("<div id='a'></div>")

@@ -111,6 +111,16 @@ Public Class CEFView
             End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Brought to the front as its tab becomes active, the view takes the focus: where the view
+    ''' or tab button that had it is removed, WinForms would give it to the first view, whose
+    ''' Enter would activate that tab.
+    ''' </summary>
+    Public Shadows Sub BringToFront()
+        MyBase.BringToFront()
+        Focus()
+    End Sub
+
     Private Sub CEFView_Enter(sender As Object, e As EventArgs) Handles Me.Enter
         RaiseEvent Activated(Me, e)
         RaiseEvent DOMActivated(Me)

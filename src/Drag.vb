@@ -26,6 +26,9 @@ Friend Class Drag : Inherits Form
         Dim Tab = TabStrip.ActiveTab
         If Target IsNot Nothing And Tab IsNot Nothing And Target IsNot Tab Then
             Dim Index = TabStrip.Items.IndexOf(Target)
+            ' The view takes the focus from the tab button, so removing the button does not give
+            ' it to the first view, whose Enter would activate that tab.
+            Tab.Web.Focus()
             TabStrip.Items.Remove(Tab)
             TabStrip.Items.Insert(Index, Tab)
         End If

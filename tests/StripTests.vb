@@ -67,6 +67,22 @@ Public Class StripTests
     End Sub
 
     <Fact>
+    Public Sub ClosingTheActiveRightmostTabActivatesItsLeftNeighbour()
+        TestHost.Run(
+            Sub()
+                Dim Tabs = NewHost()
+                For I = 1 To 3
+                    Tabs.CreateTab(True, Nothing)
+                Next
+                Dim Order = Tabs.TabItems.ToList
+                Order(2).Browser.Focus() ' as a click into its page does
+                Tabs.CloseTab(Order(2))
+                TestHost.Pump(200)
+                Assert.Same(Order(1), Tabs.ActiveTab)
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PopupOpensInNewActiveTab()
         TestHost.Run(
             Sub()
@@ -205,6 +221,8 @@ Public Class StripTests
                     LeftButton(False)
                 End Try
                 Assert.Equal({Order(2), Order(0), Order(1)}, Tabs.TabItems)
+                TestHost.Pump(300)
+                Assert.Same(Order(2), Tabs.ActiveTab)
             End Sub)
     End Sub
 End Class

@@ -97,6 +97,12 @@ Public Class CEFView
         Post(Sub() RaiseEvent TitleChanged(Me, e.Title))
     End Sub
 
+    Private Sub CEFView_HandleCreated(sender As Object, e As EventArgs) Handles Me.HandleCreated
+        ' The hidden download bar gets its handle here, on the UI thread. Otherwise the download
+        ' handler's Invoke, on the browser's thread, would make it there, where no messages run.
+        Downloads.Handle.ToString()
+    End Sub
+
     Private Sub CEFView_DocumentComplete(sender As DOMBase, e As Utilities.WindowLoadingArgs) Handles MyBase.DocumentComplete
         ' The <link rel=icon> of the page, else /favicon.ico of an http(s) page, else none.
         Dim Href = EvaluateAsync("(document.querySelector('link[rel~=icon]')||{}).href||(/^https?:/.test(location.href)?location.origin+'/favicon.ico':'')")

@@ -57,7 +57,7 @@ Partial Class DownloadBar
         ImageScalingSize = New Size(32, 32)
         Items.AddRange(New ToolStripItem() {BtnClose})
         Padding = New Padding(5)
-        Size = New Size(100, 0)
+        Size = New Size(100, 40)
         Text = "Download"
         Visible = False
         ResumeLayout(False)

@@ -50,6 +50,8 @@ Partial Public Class SearchBar
         '
         Me.TxtFind.Name = "TxtFind"
         Me.TxtFind.Size = New System.Drawing.Size(200, 5)
+        ' Mono lays the box out at its text's width, 0 when empty, unless it has a minimum.
+        Me.TxtFind.TextBox.MinimumSize = New System.Drawing.Size(200, 0)
         '
         'LblCount
         '

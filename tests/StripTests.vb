@@ -181,23 +181,6 @@ Public Class StripTests
         End Try
     End Sub
 
-    <Runtime.InteropServices.DllImport("libX11.so.6")>
-    Private Shared Function XOpenDisplay(Name As IntPtr) As IntPtr
-    End Function
-    <Runtime.InteropServices.DllImport("libX11.so.6")>
-    Private Shared Function XCloseDisplay(Display As IntPtr) As Integer
-    End Function
-    <Runtime.InteropServices.DllImport("libXtst.so.6")>
-    Private Shared Function XTestFakeButtonEvent(Display As IntPtr, Button As Integer, Press As Boolean, Delay As IntPtr) As Integer
-    End Function
-
-    ''' <summary>Presses or releases the left button of the virtual display's pointer, as a person does.</summary>
-    Private Shared Sub LeftButton(Press As Boolean)
-        Dim Display = XOpenDisplay(IntPtr.Zero)
-        XTestFakeButtonEvent(Display, 1, Press, IntPtr.Zero)
-        XCloseDisplay(Display)
-    End Sub
-
     <Fact>
     Public Sub ActiveTabDroppedOnFirstTakesItsPlace()
         TestHost.Run(
@@ -210,15 +193,15 @@ Public Class StripTests
                 Dim Over = Function(Tab As CSTabButton) Tabs.PointToScreen(New Point(Tab.Bounds.X + 50, Tab.Bounds.Y + 10))
                 Cursor.Position = Over(Order(2))
                 TestHost.Pump(200)
-                LeftButton(True)
+                TestHost.LeftButton(True)
                 Try
                     Assert.True(TestHost.WaitFor(Function() Control.MouseButtons = MouseButtons.Left, 3000))
                     ' The drag runs Mono's drag loop until the button is released.
-                    Task.Delay(1500).ContinueWith(Sub(T) LeftButton(False))
+                    Task.Delay(1500).ContinueWith(Sub(T) TestHost.LeftButton(False))
                     Cursor.Position = Over(Order(0))
                     Assert.True(TestHost.WaitFor(Function() Tabs.TabItems.First Is Order(2), 5000))
                 Finally
-                    LeftButton(False)
+                    TestHost.LeftButton(False)
                 End Try
                 Assert.Equal({Order(2), Order(0), Order(1)}, Tabs.TabItems)
                 TestHost.Pump(300)

@@ -81,6 +81,44 @@ Public Module TestHost
     Public Sub Pump(Ms As Integer)
         WaitFor(Function() False, Ms)
     End Sub
+
+    <Runtime.InteropServices.DllImport("libX11.so.6")>
+    Private Function XOpenDisplay(Name As IntPtr) As IntPtr
+    End Function
+    <Runtime.InteropServices.DllImport("libX11.so.6")>
+    Private Function XCloseDisplay(Display As IntPtr) As Integer
+    End Function
+    <Runtime.InteropServices.DllImport("libXtst.so.6")>
+    Private Function XTestFakeButtonEvent(Display As IntPtr, Button As Integer, Press As Boolean, Delay As IntPtr) As Integer
+    End Function
+
+    ''' <summary>Presses or releases the left button of the virtual display's pointer, as a person does.</summary>
+    Public Sub LeftButton(Press As Boolean)
+        Dim Display = XOpenDisplay(IntPtr.Zero)
+        XTestFakeButtonEvent(Display, 1, Press, IntPtr.Zero)
+        XCloseDisplay(Display)
+    End Sub
+
+    <Runtime.InteropServices.DllImport("libX11.so.6")>
+    Private Function XStringToKeysym(Name As String) As IntPtr
+    End Function
+    <Runtime.InteropServices.DllImport("libX11.so.6")>
+    Private Function XKeysymToKeycode(Display As IntPtr, Keysym As IntPtr) As Byte
+    End Function
+    <Runtime.InteropServices.DllImport("libXtst.so.6")>
+    Private Function XTestFakeKeyEvent(Display As IntPtr, Keycode As Integer, Press As Boolean, Delay As IntPtr) As Integer
+    End Function
+
+    ''' <summary>Types lower-case letters on the virtual display's keyboard, as a person does.</summary>
+    Public Sub TypeKeys(Letters As String)
+        Dim Display = XOpenDisplay(IntPtr.Zero)
+        For Each Letter In Letters
+            Dim Code = XKeysymToKeycode(Display, XStringToKeysym(Letter))
+            XTestFakeKeyEvent(Display, Code, True, IntPtr.Zero)
+            XTestFakeKeyEvent(Display, Code, False, IntPtr.Zero)
+        Next
+        XCloseDisplay(Display)
+    End Sub
 End Module
 
 ''' <summary>

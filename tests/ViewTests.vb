@@ -44,7 +44,14 @@ Public Class ViewTests
                 View.ShowSearch()
                 Assert.True(Bar.Visible)
                 Dim Count = Function(Text As String) TestHost.WaitFor(Function() Bar.Items("LblCount").Text = Text)
-                View.Find("apple", False)
+                ' A person clicks where the box is drawn, 200 px wide at the bar's left, and types.
+                View.Focus()
+                Cursor.Position = Bar.PointToScreen(New Point(Bar.Items("TxtFind").Bounds.X + 100, Bar.Height \ 2))
+                TestHost.Pump(200)
+                TestHost.LeftButton(True)
+                TestHost.LeftButton(False)
+                TestHost.Pump(200)
+                TestHost.TypeKeys("apple")
                 Assert.True(Count("1/3"))
                 View.FindNext()
                 Assert.True(Count("2/3"))
@@ -77,14 +84,18 @@ Public Class ViewTests
                     Dim View = TestHost.NewView(Of CEFView)()
                     TestHost.Load(View, "<p>downloads</p>")
                     Dim Bar = View.Controls.OfType(Of DownloadBar).Single
-                    Dim Done = ""
+                    Dim Done = "", Ui = Threading.Thread.CurrentThread, OnUi = False
+                    AddHandler Bar.DownloadStarting, Sub(Item As CefSharp.DownloadItem, ByRef Cancel As Boolean) OnUi = Threading.Thread.CurrentThread Is Ui
                     AddHandler Bar.DownloadProgress, Sub(Item As CefSharp.DownloadItem, ByRef Cancel As Boolean) If Item.IsComplete Then Done = Item.FullPath
                     Dim Shown = Function(Text As String) TestHost.WaitFor(Function() Bar.Items.OfType(Of DownloadBtn).Any(Function(B) B.Text.Contains(Text)), 30000)
                     View.Navigate(Server.Url & "data.bin")
                     Assert.True(Shown(" Mb - "))
-                    Assert.True(Bar.Visible)
+                    Assert.True(Bar.Visible And OnUi)
+                    Dim Btn = Bar.Items.OfType(Of DownloadBtn).Single
+                    Assert.True(Btn.Height >= 36 And Btn.Bounds.Bottom < Bar.Height, $"{Btn.Bounds} on a bar {Bar.Height} px tall") ' its 32 px image and padding
                     Release.Set()
                     Assert.True(Shown("Mb - Complete") And TestHost.WaitFor(Function() Done > ""))
+                    Assert.NotNull(Btn.Image) ' the list's last image, at 100 percent
                     Assert.Equal(4096, File.ReadAllBytes(Done).Length)
                     Bar.BtnClose.PerformClick() ' takes the completed download off the bar
                     Assert.False(Bar.Visible Or Bar.Items.OfType(Of DownloadBtn).Any)

@@ -10,6 +10,7 @@ Public Class AutoFill
   Private WithEvents Doc As CSDocument
   Private WithEvents Elm As CSInput
   Private Host As String, AuthMode As Boolean, KeyDown As Boolean
+  Private Detaching, Reattach, Filling As Boolean, Refill As Object()
   Private WithEvents Box As TextBox
 
   Private ReadOnly Property AutoDlg() As AutoFillDlg
@@ -47,6 +48,9 @@ Public Class AutoFill
   End Sub
 
   Friend Sub AttachActiveDocument()
+    ' While a detach waits on its scripts, messages pump: an attach that comes then is made once
+    ' the detach is done, which would otherwise remove the handlers of the same keys again.
+    If Detaching Then Reattach = True : Return
     If Web.document IsNot Nothing Then
       Doc = Web.document
       Doc.AddEventHandler("focusin", False)
@@ -188,8 +192,11 @@ Public Class AutoFill
 
   Private Sub DetachActiveDocument()
     AutoMenu.Close()
+    Detaching = True
     ClearElementHandler()
     ClearDocumentHandler()
+    Detaching = False
+    If Reattach Then Reattach = False : AttachActiveDocument()
   End Sub
 
   Friend Sub DetachAuthDlg(Dlg As AuthDlg)
@@ -451,6 +458,10 @@ Public Class AutoFill
 
   Private Sub SetInputValues(Auto As AutoFillItem, Other As Boolean)
     On Error Resume Next
+    ' EnterText waits while messages pump: a fill asked for meanwhile (a click during a hover's
+    ' preview) is made once this one is done, or one of them would insert its text twice.
+    If Filling Then Refill = {Auto, Other} : Exit Sub
+    Filling = True
     IgnoreInput = True
     If AuthMode Then
       If Box.Name = "TxtPass" Then
@@ -469,6 +480,12 @@ Public Class AutoFill
       If Other Then
         Utilities.CSInput(Elm.form.querySelector($"input[name='{Auto.PassName}']")).EnterText(GetPassword(Auto))
       End If
+    End If
+    Filling = False
+    If Refill IsNot Nothing Then
+      Dim Args = Refill
+      Refill = Nothing
+      SetInputValues(Args(0), Args(1))
     End If
   End Sub
 

@@ -5,7 +5,7 @@ Imports CefSharp.WinForms
 ''' What all browser views of the process share: the browser handlers, the one AutoFill and the
 ''' running downloads.
 ''' </summary>
-Friend Module Instance
+Public Module Instance
     Friend ReadOnly RequestHandler As New CSRequestHandler
     Friend ReadOnly LifeSpanHandler As New CSLifeSpanHandler
     ''' <summary>
@@ -15,9 +15,10 @@ Friend Module Instance
     Private _InstanceAuto As AutoFill
 
     ''' <summary>
-    ''' The one AutoFill, created on first use.
+    ''' The one AutoFill, created on first use. A program hands the logins it kept (from
+    ''' CEFView.AutoListChanged) back to its AutoList.
     ''' </summary>
-    Friend ReadOnly Property InstanceAuto As AutoFill
+    Public ReadOnly Property InstanceAuto As AutoFill
         Get
             If _InstanceAuto Is Nothing Then _InstanceAuto = New AutoFill
             Return _InstanceAuto

@@ -28,6 +28,11 @@ Public Class AutoFillTests
         If Text > "" Then View.DevTools.Input.InsertTextAsync(Text).Wait(5000) : TestHost.Pump(300)
     End Sub
 
+    ''' <summary>Enter, as the view's control sends a pressed key to the page.</summary>
+    Private Shared Sub PressEnter(View As CEFView)
+        GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(View.Browser, {New KeyEventArgs(Keys.Enter)})
+    End Sub
+
     Private Shared Function Login(User As String, Pass As String) As AutoFillItem
         Dim Item As New AutoFillItem With {.Domain = "127.0.0.1", .UserName = "username", .UserValue = User, .PassName = "password"}
         Utilities.SetPassword(Item, Pass)
@@ -47,8 +52,7 @@ Public Class AutoFillTests
                         AddHandler View.AutoListChanged, Sub(Item, Kind) Changed.Add(Item)
                         TypeInto(View, "u", "alice")
                         TypeInto(View, "p", "secret")
-                        ' Enter, as the view's control sends a pressed key to the page.
-                        GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(View.Browser, {New KeyEventArgs(Keys.Enter)})
+                        PressEnter(View)
                         Dim Dlg As Form = Nothing
                         Assert.True(TestHost.WaitFor(Function() Dialog(Dlg, "AutoFillDlg")), "no save dialog")
                         Assert.Equal("Save login for 127.0.0.1", Dlg.Controls("LblTitle").Text)
@@ -61,6 +65,28 @@ Public Class AutoFillTests
                         Utilities.Encrypter = Nothing
                         Utilities.Decrypter = Nothing
                     End Try
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RetryPageLoginIsCaptured()
+        ' The login page posts to a retry page that holds the same form, as a wrong password does.
+        Using Server As New TestServer(Sub(c) TestServer.Reply(c, If(c.Request.Url.AbsolutePath = "/done", "<p>Welcome</p>", LoginPage.Replace("/done", If(c.Request.Url.AbsolutePath = "/login", "/retry", "/done")))))
+            TestHost.Run(
+                Sub()
+                    Dim View = OpenLogin(Server)
+                    Dim Dlg As Form = Nothing
+                    TypeInto(View, "u", "alice")
+                    TypeInto(View, "p", "wrong")
+                    PressEnter(View)
+                    Assert.True(TestHost.WaitFor(Function() Dialog(Dlg, "AutoFillDlg")), "no dialog for the first login")
+                    CType(Dlg.Controls("CanBtn"), Button).PerformClick()
+                    TypeInto(View, "u", "bob")
+                    TypeInto(View, "p", "right")
+                    PressEnter(View)
+                    Assert.True(TestHost.WaitFor(Function() Dialog(Dlg, "AutoFillDlg")), "no dialog for the retry page's login")
+                    Assert.StartsWith("bob" & vbLf, Dlg.Controls("LblInfo").Text)
                 End Sub)
         End Using
     End Sub

@@ -170,6 +170,8 @@ Public Class CSTabButton
 	End Sub
 
 	Private Sub TabColorChanged()
+		' A closed tab has no owner but keeps its handler on the strip.
+		If Owner Is Nothing Then Return
 		BackColor = Owner.TabBackColor
 		HoverColor = Owner.TabHoverColor
 		ActiveColor = Owner.TabActiveColor

@@ -35,6 +35,7 @@ Partial Public Class CSTabStrip
         While Items.Count > 1
             DisposeTab(Items(0))
         End While
+        SetActive(Nothing)
         Refresh()
     End Sub
 

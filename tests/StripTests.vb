@@ -83,6 +83,26 @@ Public Class StripTests
     End Sub
 
     <Fact>
+    Public Sub ColoursAndNavigationAfterTabsAreClosed()
+        TestHost.Run(
+            Sub()
+                Using Server As New TestServer(Sub(C) TestServer.Reply(C, Titled(C)))
+                    Dim Tabs = NewHost()
+                    For I = 1 To 3
+                        Tabs.CreateTab(True, Nothing)
+                    Next
+                    Tabs.CloseTab(Tabs.TabItems(0))
+                    Tabs.TabBackColor = Color.Red
+                    Assert.All(Tabs.TabItems.Where(Function(T) Not T.Active), Sub(T) Assert.Equal(Color.Red, T.Control.BackColor))
+                    Tabs.CloseAllTabs()
+                    Enter(Tabs, Server.Url & "a")
+                    Assert.Same(Tabs.TabItems.Single, Tabs.ActiveTab)
+                    Assert.True(TestHost.WaitFor(Function() Box(Tabs).Text = Server.Url & "a"), Box(Tabs).Text)
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PopupOpensInNewActiveTab()
         TestHost.Run(
             Sub()

@@ -5,7 +5,8 @@ Imports System.Reflection
 ''' new CEFView for each tab the strip asks for.
 ''' </summary>
 Public Class StripTests
-    Private Shared Function NewHost() As CSTabStrip
+    ''' <summary>Makes the window with Count blank tabs, the last one active.</summary>
+    Private Shared Function NewHost(Optional Count As Integer = 0) As CSTabStrip
         Dim Host As New Form With {.Width = 1000, .Height = 700}
         Dim Views As New Panel With {.Dock = DockStyle.Fill}
         Dim Tabs As New CSTabStrip With {.Dock = DockStyle.Top}
@@ -15,6 +16,9 @@ Public Class StripTests
                                               Views.Controls.Add(View)
                                           End Sub
         Host.Show()
+        For I = 1 To Count
+            Tabs.CreateTab(True, Nothing)
+        Next
         Return Tabs
     End Function
 
@@ -70,10 +74,7 @@ Public Class StripTests
     Public Sub ClosingTheActiveRightmostTabActivatesItsLeftNeighbour()
         TestHost.Run(
             Sub()
-                Dim Tabs = NewHost()
-                For I = 1 To 3
-                    Tabs.CreateTab(True, Nothing)
-                Next
+                Dim Tabs = NewHost(3)
                 Dim Order = Tabs.TabItems.ToList
                 Order(2).Browser.Focus() ' as a click into its page does
                 Tabs.CloseTab(Order(2))
@@ -87,10 +88,7 @@ Public Class StripTests
         TestHost.Run(
             Sub()
                 Using Server As New TestServer(Sub(C) TestServer.Reply(C, Titled(C)))
-                    Dim Tabs = NewHost()
-                    For I = 1 To 3
-                        Tabs.CreateTab(True, Nothing)
-                    Next
+                    Dim Tabs = NewHost(3)
                     Tabs.CloseTab(Tabs.TabItems(0))
                     Tabs.TabBackColor = Color.Red
                     Assert.All(Tabs.TabItems.Where(Function(T) Not T.Active), Sub(T) Assert.Equal(Color.Red, T.Control.BackColor))
@@ -205,10 +203,7 @@ Public Class StripTests
     Public Sub ActiveTabDroppedOnFirstTakesItsPlace()
         TestHost.Run(
             Sub()
-                Dim Tabs = NewHost()
-                For I = 1 To 3
-                    Tabs.CreateTab(True, Nothing)
-                Next
+                Dim Tabs = NewHost(3)
                 Dim Order = Tabs.TabItems.ToList
                 Dim Over = Function(Tab As CSTabButton) Tabs.PointToScreen(New Point(Tab.Bounds.X + 50, Tab.Bounds.Y + 10))
                 Cursor.Position = Over(Order(2))

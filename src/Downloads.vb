@@ -220,8 +220,9 @@ Public Class DownloadBtn
             Exit Sub
         ElseIf Cancelled Then
             callback.Cancel()
-            ' Removing the button raises ItemRemoved, which may hide the bar.
-            Owner.Items.Remove(Me)
+            ' Removing the button raises ItemRemoved, which may hide the bar; later updates, up to the
+            ' one with IsCancelled, find it already off the bar.
+            If Owner IsNot Nothing Then Owner.Items.Remove(Me)
             Exit Sub
         ElseIf DownloadItem.IsComplete Then
             If DownloadItem.ContentDisposition = "handled" Then

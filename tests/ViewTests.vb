@@ -105,6 +105,43 @@ Public Class ViewTests
     End Sub
 
     <Fact>
+    Public Sub DownloadCancelledFromMenu()
+        ' Sent slowly, a chunk at a time, until the browser drops the request.
+        Dim Bytes = Enumerable.Repeat(CByte(7), 2048).ToArray
+        Using Server As New TestServer(
+            Sub(C)
+                C.Response.ContentType = "application/octet-stream"
+                C.Response.AddHeader("Content-Disposition", "attachment; filename=slow.bin")
+                C.Response.SendChunked = True
+                Try
+                    For I = 1 To 100
+                        C.Response.OutputStream.Write(Bytes, 0, Bytes.Length)
+                        C.Response.OutputStream.Flush()
+                        Threading.Thread.Sleep(200)
+                    Next
+                Catch
+                End Try
+            End Sub)
+            TestHost.Run(
+                Sub()
+                    Dim View = TestHost.NewView(Of CEFView)()
+                    TestHost.Load(View, "<p>downloads</p>")
+                    Dim Bar = View.Controls.OfType(Of DownloadBar).Single
+                    Dim Item As CefSharp.DownloadItem = Nothing
+                    AddHandler Bar.DownloadProgress, Sub(I As CefSharp.DownloadItem, ByRef Cancel As Boolean) Item = I
+                    View.Navigate(Server.Url & "slow.bin")
+                    Assert.True(TestHost.WaitFor(Function() Bar.Items.OfType(Of DownloadBtn).Any(Function(B) B.Text.Contains(" Mb - ")), 30000))
+                    Bar.Items.OfType(Of DownloadBtn).Single.DropDownItems("MenCancel").PerformClick()
+                    Assert.True(TestHost.WaitFor(Function() Item.IsCancelled, 30000))
+                    TestHost.Pump(500)
+                    Assert.False(Bar.Items.OfType(Of DownloadBtn).Any)
+                    Assert.False(Instance.DownloadList.ContainsKey(Item.Id))
+                    Assert.False(File.Exists(Item.FullPath))
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PopupGoesToNewWindowRequested()
         TestHost.Run(
             Sub()

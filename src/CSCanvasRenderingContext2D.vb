@@ -29,14 +29,14 @@ Public Class CSCanvasRenderingContext2D
     ''' 6.2832. Setting counterclockwise reverses the sweep.
     ''' </summary>
     Public Sub arc(x As Decimal, y As Decimal, radius As Decimal, startAngle As Decimal, endAngle As Decimal, Optional counterclockwise As Boolean = False)
-        Exec(String.Format(".arc({0},{1},{2},{3},{4},{5})", x, y, radius, startAngle, endAngle, Utilities.ToJS(counterclockwise)))
+        Exec(String.Format(CultureInfo.InvariantCulture, ".arc({0},{1},{2},{3},{4},{5})", x, y, radius, startAngle, endAngle, Utilities.ToJS(counterclockwise)))
     End Sub
 
     ''' <summary>
     ''' Starts from the current point. On an empty path, (x1,y1) becomes the first point.
     ''' </summary>
     Public Sub arcTo(x1 As Decimal, y1 As Decimal, x2 As Decimal, y2 As Decimal, radius As Decimal)
-        Exec(String.Format(".arcTo({0},{1},{2},{3},{4})", x1, y1, x2, y2, radius))
+        Exec(String.Format(CultureInfo.InvariantCulture, ".arcTo({0},{1},{2},{3},{4})", x1, y1, x2, y2, radius))
     End Sub
 
     ''' <summary>
@@ -48,7 +48,7 @@ Public Class CSCanvasRenderingContext2D
     End Sub
 
     Public Sub bezierCurveTo(cp1x As Decimal, cp1y As Decimal, cp2x As Decimal, cp2y As Decimal, x As Decimal, y As Decimal)
-        Exec(String.Format(".bezierCurveTo({0},{1},{2},{3},{4},{5})", cp1x, cp1y, cp2x, cp2y, x, y))
+        Exec(String.Format(CultureInfo.InvariantCulture, ".bezierCurveTo({0},{1},{2},{3},{4},{5})", cp1x, cp1y, cp2x, cp2y, x, y))
     End Sub
 
     Public ReadOnly Property canvas As CSCanvas
@@ -61,7 +61,7 @@ Public Class CSCanvasRenderingContext2D
     ''' Cleared pixels become transparent black.
     ''' </summary>
     Public Sub clearRect(x As Decimal, y As Decimal, width As Decimal, height As Decimal)
-        MyBase.Exec(String.Format(".clearRect({0},{1},{2},{3})", x, y, width, height))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".clearRect({0},{1},{2},{3})", x, y, width, height))
     End Sub
 
     ''' <summary>
@@ -89,7 +89,7 @@ Public Class CSCanvasRenderingContext2D
     ''' </summary>
     Default Public ReadOnly Property createConicalGradient(startAngle As Decimal, x As Decimal, y As Decimal) As CSCanvasGradient
         Get
-            Return New CSCanvasGradient(MyBase.DOMBase).CreateJSRef(String.Format("={0}.createConicalGradient({1},{2},{3})", Me.JSRef, startAngle, x, y))
+            Return New CSCanvasGradient(MyBase.DOMBase).CreateJSRef(String.Format(CultureInfo.InvariantCulture, "={0}.createConicalGradient({1},{2},{3})", Me.JSRef, startAngle, x, y))
         End Get
     End Property
 
@@ -113,7 +113,7 @@ Public Class CSCanvasRenderingContext2D
 
     Public ReadOnly Property createLinearGradient(x0 As Decimal, y0 As Decimal, x1 As Decimal, y1 As Decimal) As CSCanvasGradient
         Get
-            Return New CSCanvasGradient(MyBase.DOMBase).CreateJSRef(String.Format("={0}.createLinearGradient({1},{2},{3},{4})", Me.JSRef, x0, y0, x1, y1))
+            Return New CSCanvasGradient(MyBase.DOMBase).CreateJSRef(String.Format(CultureInfo.InvariantCulture, "={0}.createLinearGradient({1},{2},{3},{4})", Me.JSRef, x0, y0, x1, y1))
         End Get
     End Property
 
@@ -131,7 +131,7 @@ Public Class CSCanvasRenderingContext2D
 
     Public ReadOnly Property createPath2D(svgPath As String) As CSPath2D
         Get
-            Return New CSPath2D(MyBase.DOMBase).CreateJSRef("=new Path2D('" + svgPath + "')")
+            Return New CSPath2D(MyBase.DOMBase).CreateJSRef("=new Path2D('" + Utilities.EscapeS(svgPath) + "')")
         End Get
     End Property
 
@@ -147,7 +147,7 @@ Public Class CSCanvasRenderingContext2D
 
     Public ReadOnly Property createRadialGradient(x0 As Decimal, y0 As Decimal, r0 As Decimal, x1 As Decimal, y1 As Decimal, r1 As Decimal) As CSCanvasGradient
         Get
-            Return New CSCanvasGradient(MyBase.DOMBase).CreateJSRef(String.Format("={0}.createRadialGradient({1},{2},{3},{4},{5},{6})", Me.JSRef, x0, y0, r0, x1, y1, r1))
+            Return New CSCanvasGradient(MyBase.DOMBase).CreateJSRef(String.Format(CultureInfo.InvariantCulture, "={0}.createRadialGradient({1},{2},{3},{4},{5},{6})", Me.JSRef, x0, y0, r0, x1, y1, r1))
         End Get
     End Property
 
@@ -185,22 +185,22 @@ Public Class CSCanvasRenderingContext2D
     End Sub
 
     Public Sub drawImage(image As Object, dx As Decimal, dy As Decimal)
-        MyBase.Exec(String.Format(".drawImage({0},{1},{2})", Img(image), dx, dy))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".drawImage({0},{1},{2})", Img(image), dx, dy))
     End Sub
 
     Public Sub drawImage(image As Object, dx As Decimal, dy As Decimal, dWidth As Decimal, dHeight As Decimal)
-        MyBase.Exec(String.Format(".drawImage({0},{1},{2},{3},{4})", Img(image), dx, dy, dWidth, dHeight))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".drawImage({0},{1},{2},{3},{4})", Img(image), dx, dy, dWidth, dHeight))
     End Sub
 
     ''' <summary>
     ''' The source rectangle comes before the destination rectangle, in canvas order.
     ''' </summary>
     Public Sub drawImage(image As Object, sx As Decimal, sy As Decimal, sWidth As Decimal, sHeight As Decimal, dx As Decimal, dy As Decimal, dWidth As Decimal, dHeight As Decimal)
-        MyBase.Exec(String.Format(".drawImage({0},{1},{2},{3},{4},{5},{6},{7},{8})", Img(image), sx, sy, sWidth, sHeight, dx, dy, dWidth, dHeight))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".drawImage({0},{1},{2},{3},{4},{5},{6},{7},{8})", Img(image), sx, sy, sWidth, sHeight, dx, dy, dWidth, dHeight))
     End Sub
 
     Public Sub ellipse(x As Decimal, y As Decimal, radiusX As Decimal, radiusY As Decimal, rotation As Decimal, startAngle As Decimal, endAngle As Decimal, Optional counterclockwise As Boolean = False)
-        Exec(String.Format(".ellipse({0},{1},{2},{3},{4},{5},{6},{7})", x, y, radiusX, radiusY, rotation, startAngle, endAngle, Utilities.ToJS(counterclockwise)))
+        Exec(String.Format(CultureInfo.InvariantCulture, ".ellipse({0},{1},{2},{3},{4},{5},{6},{7})", x, y, radiusX, radiusY, rotation, startAngle, endAngle, Utilities.ToJS(counterclockwise)))
     End Sub
 
     Public Sub fill(Optional fillRule As String = "nonzero")
@@ -212,7 +212,7 @@ Public Class CSCanvasRenderingContext2D
     End Sub
 
     Public Sub fillRect(x As Decimal, y As Decimal, width As Decimal, height As Decimal)
-        MyBase.Exec(String.Format(".fillRect({0},{1},{2},{3})", x, y, width, height))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".fillRect({0},{1},{2},{3})", x, y, width, height))
     End Sub
 
     ''' <summary>
@@ -234,11 +234,11 @@ Public Class CSCanvasRenderingContext2D
     ''' With maxWidth, the page narrows the text to fit that width.
     ''' </summary>
     Public Sub fillText(text As String, x As Decimal, y As Decimal)
-        MyBase.Exec(String.Format(".fillText('{0}',{1},{2})", text, x, y))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".fillText('{0}',{1},{2})", Utilities.EscapeS(text), x, y))
     End Sub
 
     Public Sub fillText(text As String, x As Decimal, y As Decimal, maxWidth As Decimal)
-        MyBase.Exec(String.Format(".fillText('{0}',{1},{2},{3})", text, x, y, maxWidth))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".fillText('{0}',{1},{2},{3})", Utilities.EscapeS(text), x, y, maxWidth))
     End Sub
 
     Public Property filter() As String
@@ -267,7 +267,7 @@ Public Class CSCanvasRenderingContext2D
             Return CDec(MyBase.Txt("globalAlpha"))
         End Get
         Set(value As Decimal)
-            MyBase.Txt("globalAlpha") = CStr(value)
+            MyBase.Dec("globalAlpha") = value
         End Set
     End Property
 
@@ -285,7 +285,7 @@ Public Class CSCanvasRenderingContext2D
             Return CBool(MyBase.Txt("imageSmoothingEnabled"))
         End Get
         Set(value As Boolean)
-            MyBase.Txt("imageSmoothingEnabled") = CStr(value)
+            MyBase.Bool("imageSmoothingEnabled") = value
         End Set
     End Property
 
@@ -314,19 +314,19 @@ Public Class CSCanvasRenderingContext2D
     ''' The result comes back from the page through Eval before CBool converts it.
     ''' </summary>
     Public Function isPointInPath(path As CSPath2D, x As Decimal, y As Decimal, Optional fillRule As String = "nonzero") As Boolean
-        Return CBool(Eval(String.Format(".isPointInPath({0},{1},{2},'{3}')", path.JSRef, x, y, fillRule)))
+        Return CBool(Eval(String.Format(CultureInfo.InvariantCulture, ".isPointInPath({0},{1},{2},'{3}')", path.JSRef, x, y, fillRule)))
     End Function
 
     Public Function isPointInPath(x As Decimal, y As Decimal, Optional fillRule As String = "nonzero") As Boolean
-        Return CBool(MyBase.Eval(String.Format(".isPointInPath({0},{1},'{2}')", x, y, fillRule)))
+        Return CBool(MyBase.Eval(String.Format(CultureInfo.InvariantCulture, ".isPointInPath({0},{1},'{2}')", x, y, fillRule)))
     End Function
 
     Public Function isPointInStroke(path As CSPath2D, x As Decimal, y As Decimal) As Boolean
-        Return CBool(MyBase.Eval(String.Format(".isPointInStroke({0},{1},{2})", path.JSRef, x, y)))
+        Return CBool(MyBase.Eval(String.Format(CultureInfo.InvariantCulture, ".isPointInStroke({0},{1},{2})", path.JSRef, x, y)))
     End Function
 
     Public Function isPointInStroke(x As Decimal, y As Decimal) As Boolean
-        Return CBool(MyBase.Eval(String.Format(".isPointInStroke({0},{1})", x, y)))
+        Return CBool(MyBase.Eval(String.Format(CultureInfo.InvariantCulture, ".isPointInStroke({0},{1})", x, y)))
     End Function
 
     Public Property lineCap() As String
@@ -343,7 +343,7 @@ Public Class CSCanvasRenderingContext2D
             Return CDec(MyBase.Txt("lineDashOffset"))
         End Get
         Set(value As Decimal)
-            MyBase.Txt("lineDashOffset") = CStr(value)
+            MyBase.Dec("lineDashOffset") = value
         End Set
     End Property
 
@@ -357,7 +357,7 @@ Public Class CSCanvasRenderingContext2D
     End Property
 
     Public Sub lineTo(x As Decimal, y As Decimal)
-        MyBase.Exec(String.Format(".lineTo({0},{1})", x, y))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".lineTo({0},{1})", x, y))
     End Sub
 
     ''' <summary>
@@ -368,7 +368,7 @@ Public Class CSCanvasRenderingContext2D
             Return CDec(MyBase.Txt("lineWidth"))
         End Get
         Set(value As Decimal)
-            MyBase.Txt("lineWidth") = CStr(value)
+            MyBase.Dec("lineWidth") = value
         End Set
     End Property
 
@@ -377,7 +377,7 @@ Public Class CSCanvasRenderingContext2D
     ''' object in the page.
     ''' </summary>
     Public Function measureText(text As String) As CSTextMetrics
-        Return New CSTextMetrics(MyBase.DOMBase).CreateJSRef(String.Format("={0}.measureText('{1}')", JSRef, text))
+        Return New CSTextMetrics(MyBase.DOMBase).CreateJSRef(String.Format("={0}.measureText('{1}')", JSRef, Utilities.EscapeS(text)))
     End Function
 
     ''' <summary>
@@ -388,20 +388,20 @@ Public Class CSCanvasRenderingContext2D
             Return CDec(MyBase.Txt("miterLimit"))
         End Get
         Set(value As Decimal)
-            MyBase.Txt("miterLimit") = CStr(value)
+            MyBase.Dec("miterLimit") = value
         End Set
     End Property
 
     Public Sub moveTo(x As Decimal, y As Decimal)
-        MyBase.Exec(String.Format(".moveTo({0},{1})", x, y))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".moveTo({0},{1})", x, y))
     End Sub
 
     Public Sub quadraticCurveTo(cpx As Decimal, cpy As Decimal, x As Decimal, y As Decimal)
-        MyBase.Exec(String.Format(".quadraticCurveTo({0}, {1}, {2}, {3})", cpx, cpy, x, y))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".quadraticCurveTo({0}, {1}, {2}, {3})", cpx, cpy, x, y))
     End Sub
 
     Public Sub rect(x As Decimal, y As Decimal, width As Decimal, height As Decimal)
-        MyBase.Exec(String.Format(".rect({0},{1},{2},{3})", x, y, width, height))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".rect({0},{1},{2},{3})", x, y, width, height))
     End Sub
 
     ''' <summary>
@@ -412,7 +412,7 @@ Public Class CSCanvasRenderingContext2D
             Return CDec(MyBase.Txt("shadowBlur"))
         End Get
         Set(value As Decimal)
-            MyBase.Txt("shadowBlur") = CStr(value)
+            MyBase.Dec("shadowBlur") = value
         End Set
     End Property
 
@@ -430,7 +430,7 @@ Public Class CSCanvasRenderingContext2D
             Return CDec(MyBase.Txt("shadowOffsetX"))
         End Get
         Set(value As Decimal)
-            MyBase.Txt("shadowOffsetX") = CStr(value)
+            MyBase.Dec("shadowOffsetX") = value
         End Set
     End Property
 
@@ -439,7 +439,7 @@ Public Class CSCanvasRenderingContext2D
             Return CDec(MyBase.Txt("shadowOffsetY"))
         End Get
         Set(value As Decimal)
-            MyBase.Txt("shadowOffsetY") = CStr(value)
+            MyBase.Dec("shadowOffsetY") = value
         End Set
     End Property
 
@@ -455,7 +455,7 @@ Public Class CSCanvasRenderingContext2D
     End Sub
 
     Public Sub strokeRect(x As Decimal, y As Decimal, width As Decimal, height As Decimal)
-        MyBase.Exec(String.Format(".strokeRect({0},{1},{2},{3})", x, y, width, height))
+        MyBase.Exec(String.Format(CultureInfo.InvariantCulture, ".strokeRect({0},{1},{2},{3})", x, y, width, height))
     End Sub
 
     Public WriteOnly Property strokeStyle() As Object

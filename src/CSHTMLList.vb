@@ -55,7 +55,7 @@ Public Class CSHTMLList
     End Property
     Public ReadOnly Property namedItem(Id As String) As CSHTMLElement
         Get
-            Return DOMHost.NewElement($"={JSRef}.namedItem('{Id}')")
+            Return DOMHost.NewElement($"={JSRef}.namedItem('{Utilities.EscapeS(Id)}')")
         End Get
     End Property
 #End Region

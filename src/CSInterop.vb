@@ -228,9 +228,9 @@ Public Class CSImage
         End Set
     End Property
 
-    Public ReadOnly Property currentSrc As Boolean
+    Public ReadOnly Property currentSrc As String
         Get
-            Return CBool(MyBase.Txt("currentSrc"))
+            Return MyBase.Txt("currentSrc")
         End Get
     End Property
 
@@ -270,15 +270,15 @@ Public Class CSImage
         End Set
     End Property
 
-    Public ReadOnly Property naturalHeight As Boolean
+    Public ReadOnly Property naturalHeight As Integer
         Get
-            Return CBool(MyBase.Txt("naturalHeight"))
+            Return MyBase.Int("naturalHeight")
         End Get
     End Property
 
-    Public ReadOnly Property naturalWidth As Boolean
+    Public ReadOnly Property naturalWidth As Integer
         Get
-            Return CBool(MyBase.Txt("naturalWidth"))
+            Return MyBase.Int("naturalWidth")
         End Get
     End Property
 
@@ -336,15 +336,15 @@ Public Class CSImage
         End Set
     End Property
 
-    Public ReadOnly Property x As Boolean
+    Public ReadOnly Property x As Integer
         Get
-            Return Bool("x")
+            Return MyBase.Int("x")
         End Get
     End Property
 
-    Public ReadOnly Property y As Boolean
+    Public ReadOnly Property y As Integer
         Get
-            Return Bool("y")
+            Return MyBase.Int("y")
         End Get
     End Property
 End Class

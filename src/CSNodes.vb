@@ -224,7 +224,7 @@ Partial Public Class CSDocumentFragment
             ' gives the first match in document order, or null when nothing matches. The XPath
             ' sits inside a double-quoted script string as given, so string literals in it
             ' should use single quotes.
-            Return DOMHost.NewElement($"=document.evaluate(""{XPath}"",{JSRef}).iterateNext()")
+            Return DOMHost.NewElement($"=document.evaluate(""{Utilities.EscapeD(XPath)}"",{JSRef}).iterateNext()")
         End Get
     End Property
     ''' <summary>
@@ -236,7 +236,7 @@ Partial Public Class CSDocumentFragment
             ' Result type 7 is the ordered node snapshot. It keeps matches in document order
             ' and supports the snapshotLength and snapshotItem reads that CSEvaluateList
             ' relies on. It does not follow later changes to the page.
-            Return DOMHost.NewEvaluateList($"=document.evaluate(""{XPath}"",{JSRef},null,7)")
+            Return DOMHost.NewEvaluateList($"=document.evaluate(""{Utilities.EscapeD(XPath)}"",{JSRef},null,7)")
         End Get
     End Property
     ReadOnly Property firstElementChild As CSHTMLElement
@@ -261,12 +261,12 @@ Partial Public Class CSDocumentFragment
         Get
             ' The selector sits inside a double-quoted script string as given, so attribute
             ' values in it should use single quotes.
-            Return DOMHost.NewElement($"={JSRef}.querySelector(""{Query}"")")
+            Return DOMHost.NewElement($"={JSRef}.querySelector(""{Utilities.EscapeD(Query)}"")")
         End Get
     End Property
     ReadOnly Property querySelectorAll(ByVal Query As String) As CSHTMLList
         Get
-            Return DOMHost.NewHTMLList($"={JSRef}.querySelectorAll(""{Query}"")")
+            Return DOMHost.NewHTMLList($"={JSRef}.querySelectorAll(""{Utilities.EscapeD(Query)}"")")
         End Get
     End Property
     Public Sub replaceChildren(ByVal DOMString As String)
@@ -385,7 +385,7 @@ Public Class CSOptionList
 
     ReadOnly Property namedItem(ByVal Id As String) As CSHTMLElement
         Get
-            Return DOMHost.NewElement($"={JSRef}.namedItem('{Id}')")
+            Return DOMHost.NewElement($"={JSRef}.namedItem('{Utilities.EscapeS(Id)}')")
         End Get
     End Property
     Friend Sub New(ByVal browser As DOMBase)
@@ -921,7 +921,7 @@ Public Class CSInput
     Public Sub setRangeText(ByVal Text As String, ByVal Start As Integer, ByVal Finish As Integer, Optional ByVal SelectMode As Utilities.CSSelectMode = Utilities.CSSelectMode.preserve)
         ' SelectMode is written by its enum name, so the CSSelectMode member names must stay
         ' spelled as the DOM keywords they stand for, such as the default preserve.
-        Exec($".setRangeText('{Text}',{Start},{Finish},'{SelectMode.ToString}')")
+        Exec($".setRangeText('{Utilities.EscapeS(Text)}',{Start},{Finish},'{SelectMode.ToString}')")
     End Sub
 
     Public Sub setSelectionRange(ByVal Start As Integer, ByVal Finish As Integer, Optional ByVal SelectionDirection As Utilities.CSSelectionDirection = Utilities.CSSelectionDirection.none)

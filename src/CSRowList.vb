@@ -63,7 +63,7 @@ Public Class CSRowList
     Public ReadOnly Property namedItem(Id As String) As CSTableRow
         Get
             Try
-                Return CType(DOMHost.NewElement($"={JSRef}.namedItem('{Id}')"), CSTableRow)
+                Return CType(DOMHost.NewElement($"={JSRef}.namedItem('{Utilities.EscapeS(Id)}')"), CSTableRow)
             Catch
                 Return Nothing
             End Try

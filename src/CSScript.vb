@@ -74,7 +74,7 @@ Public Class CSScript
             Return Eval(String.Format(".{0}", Name))
         End Get
         Set(ByVal Value As Decimal)
-            Exec(String.Format(".{0}={1}", Name, Value))
+            Exec(String.Format(CultureInfo.InvariantCulture, ".{0}={1}", Name, Value))
         End Set
     End Property
     Friend Function Dict(ByVal Script As String) As Dictionary(Of String, Object)
@@ -1057,10 +1057,10 @@ Public Class CSStyle
         End Set
     End Property
     Public Overloads Sub setProperty(ByVal name As String, ByVal value As String, Optional ByVal priority As String = "")
-        ' Name, value and priority go into single quotes without EscapeS, unlike the Txt setters,
-        ' so none may contain a single quote or backslash. An empty priority sets a normal
-        ' declaration, and "important" sets a !important one.
-        Exec(String.Format(".setProperty('{0}','{1}','{2}')", name, value, priority))
+        ' Name, value and priority go into single quotes; the value is escaped by EscapeS, as in
+        ' the Txt setters. An empty priority sets a normal declaration, and "important" sets a
+        ' !important one.
+        Exec(String.Format(".setProperty('{0}','{1}','{2}')", name, Utilities.EscapeS(value), priority))
     End Sub
     Public Property size As String
         Get
@@ -1263,7 +1263,7 @@ Public Class CSTableCell
     Inherits CSHTMLElement
     Public ReadOnly Property rowIndex As Integer
         Get
-            Return Int("cellIndex")
+            Return Int("parentElement.rowIndex")
         End Get
     End Property
     Public Property colSpan As Integer

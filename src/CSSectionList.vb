@@ -54,7 +54,7 @@ Public Class CSSectionList
     Public ReadOnly Property namedItem(Id As String) As CSHTMLElement
         Get
             ' The element is returned without a cast, so it may be any element type.
-            Return DOMHost.NewElement($"={JSRef}.namedItem('{Id}')")
+            Return DOMHost.NewElement($"={JSRef}.namedItem('{Utilities.EscapeS(Id)}')")
         End Get
     End Property
 #End Region

@@ -89,12 +89,12 @@ Public Class CSSelect
         End Get
     End Property
 
-    Public Property size As Boolean
+    Public Property size As Integer
         Get
-            Return Bool("size")
+            Return Int("size")
         End Get
-        Set(value As Boolean)
-            Bool("size") = value
+        Set(value As Integer)
+            Int("size") = value
         End Set
     End Property
     Public ReadOnly Property type As String

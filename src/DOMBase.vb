@@ -350,7 +350,7 @@ Public Class DOMBase
         If DOMHost.IsDOMConnected Then
             FetchRes = ""
             FetchWait.TimeOut = TimeOut
-            ExecuteAsync(String.Format("DOM.FetchText('{0}',{1})", Url, Params(Method, Headers, Post)))
+            ExecuteAsync(String.Format("DOM.FetchText('{0}',{1})", Utilities.EscapeS(Url), Params(Method, Headers, Post)))
             If FetchWait.Wait() Then Return FetchRes Else Return ""
         Else
             Return ""
@@ -361,12 +361,12 @@ Public Class DOMBase
         If Headers IsNot Nothing AndAlso Headers.Count <> 0 Then
             x = x & "headers:{"
             For Each p In Headers
-                Dim h As String() = p.Split(":")
-                x = x & String.Format("'{0}': '{1}',", h.First, h.Last)
+                Dim h As String() = p.Split(New Char() {":"c}, 2)
+                x = x & String.Format("'{0}': '{1}',", Utilities.EscapeS(h.First), Utilities.EscapeS(h.Last))
             Next
             x = String.Format("{0}}},", x.TrimEnd(","))
         End If
-        If Post > "" Then x = x & String.Format("body: '{0}',", Post)
+        If Post > "" Then x = x & String.Format("body: '{0}',", Utilities.EscapeS(Post))
         Return String.Format("{0}method: '{1}'}}", x, Method)
     End Function
 End Class

@@ -113,7 +113,7 @@ Public Class CSDocument
     End Get
   End Property
   Public Sub write(Markup As String)
-    Exec($".write('{Utilities.ToHTML(Markup)}')")
+    Exec($".write('{Utilities.EscapeS(Utilities.ToHTML(Markup))}')")
   End Sub
 
   Public ReadOnly Property readyState As String
@@ -203,7 +203,7 @@ Public Class CSElement
   End Property
   Public ReadOnly Property closest(Selector As String) As CSHTMLElement
     Get
-      Return DOMHost.NewElement($"={JSRef}.closest(""{Selector}"")")
+      Return DOMHost.NewElement($"={JSRef}.closest(""{Utilities.EscapeD(Selector)}"")")
     End Get
   End Property
 
@@ -334,26 +334,26 @@ Public Class CSElement
   End Property
   Public ReadOnly Property querySelector(Query As String) As CSHTMLElement
     Get
-      Return DOMHost.NewElement($"={JSRef}.querySelector(""{Query}"")")
+      Return DOMHost.NewElement($"={JSRef}.querySelector(""{Utilities.EscapeD(Query)}"")")
     End Get
   End Property
   Public ReadOnly Property querySelectorAll(Query As String) As CSHTMLList
     Get
-      Return DOMHost.NewHTMLList($"={JSRef}.querySelectorAll(""{Query}"")")
+      Return DOMHost.NewHTMLList($"={JSRef}.querySelectorAll(""{Utilities.EscapeD(Query)}"")")
     End Get
   End Property
   Public ReadOnly Property QueryXPath(XPath As String) As CSHTMLElement
     Get
       ' With the default result type, iterateNext returns the first node the iterator yields, or
       ' null when nothing matches.
-      Return DOMHost.NewElement($"=document.evaluate(""{XPath}"",{JSRef}).iterateNext()")
+      Return DOMHost.NewElement($"=document.evaluate(""{Utilities.EscapeD(XPath)}"",{JSRef}).iterateNext()")
     End Get
   End Property
   Public ReadOnly Property QueryXPathAll(XPath As String) As CSEvaluateList
     Get
       ' The value 7 is ORDERED_NODE_SNAPSHOT_TYPE. Matches come in document order, and the
       ' snapshot stays the same when the page changes afterwards.
-      Return DOMHost.NewEvaluateList($"=document.evaluate(""{XPath}"",{JSRef},null,7)")
+      Return DOMHost.NewEvaluateList($"=document.evaluate(""{Utilities.EscapeD(XPath)}"",{JSRef},null,7)")
     End Get
   End Property
 
@@ -373,7 +373,7 @@ Public Class CSElement
     Exec($".replaceWith({Node.JSRef})")
   End Sub
   Public Sub setAttribute(Name As String, Value As String)
-    Exec($".setAttribute('{Name}','{Value}')")
+    Exec($".setAttribute('{Name}','{Utilities.EscapeS(Value)}')")
   End Sub
   Public ReadOnly Property tagName As String
     Get
@@ -517,9 +517,9 @@ Public Class CSEventTarget
     Dim Id = $"{JRef}_{Type}"
     Dim EventId = $"{JRef}_{Type}_event" 'event name
     DOMBase.DOMHost.RemoveEventTarget(Id)
-    ' removeEventListener runs before the deletes because DOM.Ref[Id] holds the handler
-    ' reference it has to match.
-    Dim JS = $"{JSRef}.removeEventListener('{Type}',DOM.Ref['{Id}']);delete DOM.Ref['{Id}'];delete DOM.Ref['{EventId}']"
+    ' removeEventListener runs, for a capturing and for a bubbling listener, before the deletes
+    ' because DOM.Ref[Id] holds the handler reference it has to match.
+    Dim JS = $"{JSRef}.removeEventListener('{Type}',DOM.Ref['{Id}']);{JSRef}.removeEventListener('{Type}',DOM.Ref['{Id}'],true);delete DOM.Ref['{Id}'];delete DOM.Ref['{EventId}']"
     Execute(JS)
   End Sub
   Public Sub New(Browser As DOMBase)

@@ -11,9 +11,9 @@ End Class
 Public Class CSCanvasGradient : Inherits CSScript
 
     Public Sub addColorStop(offset As Decimal, color As String)
-        ' Values are formatted with the current culture, so the script expects '.' as the decimal
-        ' separator; color goes inside single quotes and must not contain one.
-        Exec($".addColorStop({offset},'{color}')")
+        ' The offset is written with '.' as the decimal separator, whatever the culture; color goes
+        ' inside single quotes and must not contain one.
+        Exec(FormattableString.Invariant($".addColorStop({offset},'{color}')"))
     End Sub
 
     Sub New(ByVal Browser As DOMBase)
@@ -66,15 +66,15 @@ Public Class CSPath2D : Inherits CSScript
     ''' Angles are in radians, as canvas arc expects.
     ''' </summary>
     Public Sub arc(ByVal x As Decimal, ByVal y As Decimal, ByVal radius As Decimal, startAngle As Decimal, endAngle As Decimal, Optional counterclockwise As Boolean = False)
-        Exec($".arc({x},{y},{radius},{startAngle},{endAngle},{Utilities.ToJS(counterclockwise)})")
+        Exec(FormattableString.Invariant($".arc({x},{y},{radius},{startAngle},{endAngle},{Utilities.ToJS(counterclockwise)})"))
     End Sub
 
     Public Sub arcTo(x1 As Decimal, y1 As Decimal, x2 As Decimal, y2 As Decimal, radius As Decimal)
-        Exec($".arcTo({x1},{y1},{x2},{y2},{radius})")
+        Exec(FormattableString.Invariant($".arcTo({x1},{y1},{x2},{y2},{radius})"))
     End Sub
 
     Public Sub bezierCurveTo(cp1x As Decimal, cp1y As Decimal, cp2x As Decimal, cp2y As Decimal, x As Decimal, y As Decimal)
-        Exec($".bezierCurveTo({cp1x},{cp1y},{cp2x},{cp2y},{x},{y})")
+        Exec(FormattableString.Invariant($".bezierCurveTo({cp1x},{cp1y},{cp2x},{cp2y},{x},{y})"))
     End Sub
 
     Public Sub closePath()
@@ -85,19 +85,19 @@ Public Class CSPath2D : Inherits CSScript
     ''' Rotation and both angles are in radians.
     ''' </summary>
     Public Sub ellipse(x As Decimal, y As Decimal, radiusX As Decimal, radiusY As Decimal, rotation As Decimal, startAngle As Decimal, endAngle As Decimal, Optional counterclockwise As Boolean = False)
-        Exec($".ellipse({x},{y},{radiusX},{radiusY},{rotation},{startAngle},{endAngle},{Utilities.ToJS(counterclockwise)})")
+        Exec(FormattableString.Invariant($".ellipse({x},{y},{radiusX},{radiusY},{rotation},{startAngle},{endAngle},{Utilities.ToJS(counterclockwise)})"))
     End Sub
 
     Public Sub lineTo(x As Decimal, y As Decimal)
-        Exec($".lineTo({x},{y})")
+        Exec(FormattableString.Invariant($".lineTo({x},{y})"))
     End Sub
 
     Public Sub moveTo(x As Decimal, y As Decimal)
-        Exec($".moveTo({x},{y})")
+        Exec(FormattableString.Invariant($".moveTo({x},{y})"))
     End Sub
 
     Public Sub quadraticCurveTo(cpx As Decimal, cpy As Decimal, x As Decimal, y As Decimal)
-        Exec($".quadraticCurveTo({cpx},{cpy},{x},{y})")
+        Exec(FormattableString.Invariant($".quadraticCurveTo({cpx},{cpy},{x},{y})"))
     End Sub
 
     ''' <summary>

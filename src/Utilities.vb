@@ -272,14 +272,14 @@ Public Module Utilities
     End Function
 
     ''' <summary>
-    ''' Meant for text placed inside a double-quoted JavaScript string; only the quote character is
-    ''' escaped.
+    ''' Meant for text placed inside a double-quoted JavaScript string; backslashes, the quote
+    ''' character and line breaks are escaped (EscapeS does the same for single quotes).
     ''' </summary>
     Friend Function EscapeD(Text As String) As String
         If Text Is Nothing Then
             EscapeD = ""
         Else
-            EscapeD = Text.Replace(QT, "\" & QT)
+            EscapeD = Text.Replace("\", "\\").Replace(QT, "\" & QT).Replace(vbCr, "\r").Replace(vbLf, "\n")
         End If
     End Function
 
@@ -287,7 +287,7 @@ Public Module Utilities
         If Text Is Nothing Then
             EscapeS = ""
         Else
-            EscapeS = Text.Replace("'", "\'")
+            EscapeS = Text.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n")
         End If
     End Function
 

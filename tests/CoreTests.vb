@@ -90,7 +90,7 @@ Public Class CoreTests
                     Dim View = TestHost.NewView(Of DOMBase)()
                     TestHost.Go(View, Server.Url)
                     Assert.Equal("GET  ", View.FetchText(Server.Url & "data"))
-                    Assert.Equal("POST abc a=1", View.FetchText(Server.Url & "data", "POST", {"X-Key:abc"}, "a=1"))
+                    Assert.Equal("POST abc:1 it's", View.FetchText(Server.Url & "data", "POST", {"X-Key:abc:1"}, "it's"))
                 End Sub)
         End Using
     End Sub

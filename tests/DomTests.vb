@@ -11,17 +11,23 @@ Public Class DomTests
     <Fact>
     Public Sub ReadsAndChangesTheDom()
         TestHost.Run(Sub()
-                         Dim Doc = Page("<title>T</title><div id='a' style='color:red'>Hi <b>x</b><b>y</b></div>").document
+                         Dim Doc = Page("<title>T</title><div id='a' style='color:red'>Hi <b>x</b><b>y</b></div><i id='x:y'>q</i>").document
                          Assert.Equal("T", Doc.title)
                          Dim A = Doc.getElementById("a")
                          A.setAttribute("data-k", "v")
                          Assert.Equal("v", A.getAttribute("data-k"))
+                         A.setAttribute("title", "it's C:\new")
+                         Assert.Equal("it's C:\new", A.getAttribute("title"))
+                         A.style.setProperty("font-family", "'Open Sans', serif")
+                         Assert.Contains("Open Sans", A.style.fontFamily)
                          Assert.Equal("red", A.style.color)
                          A.style.color = "blue"
                          Assert.Equal("rgb(0, 0, 255)", A.ComputedStyle.color)
                          Assert.Equal(3, A.childNodes.length)
                          Assert.Equal("x", A.QueryXPath(".//b").innerText)
                          Assert.Equal("y", A.QueryXPathAll(".//b")(1).innerText)
+                         Assert.Equal("y", A.QueryXPath(".//b[text()=""y""]").innerText)
+                         Assert.Equal("q", Doc.querySelector("#x\:y").innerText)
                          Dim Frag = Doc.createDocumentFragment()
                          Dim I = Doc("i")
                          I.innerText = "z"
@@ -30,6 +36,8 @@ Public Class DomTests
                          Assert.Equal(1, Frag.Children.length)
                          A.append(Frag)
                          Assert.Equal("Hi xyz", A.innerText)
+                         Doc.write("<p id='w'>it's written</p>")
+                         Assert.Equal("it's written", Doc.getElementById("w").innerText)
                      End Sub)
     End Sub
 
@@ -57,6 +65,17 @@ Public Class DomTests
     End Sub
 
     <Fact>
+    Public Sub ImageGivesItsSourceSizeAndPlace()
+        TestHost.Run(Sub()
+                         Dim Gif = "data:image/gif;base64,R0lGODlhAQABAIAAAAAAAP///yH5BAEAAAAALAAAAAABAAEAAAIBRAA7"
+                         Dim Img As CSImage = Page($"<img id='i' style='margin-left:7px' src='{Gif}'>").document.getElementById("i")
+                         Assert.True(TestHost.WaitFor(Function() Img.complete))
+                         Assert.Equal(Gif, Img.currentSrc)
+                         Assert.Equal({1, 1, 15, 8}, {Img.naturalWidth, Img.naturalHeight, Img.x, Img.y})
+                     End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PageEventsReachDotNetUntilRemoved()
         TestHost.Run(Sub()
                          Dim B = Page("<button id='b'>x</button>").document.getElementById("b")
@@ -70,6 +89,14 @@ Public Class DomTests
                          B.click()
                          TestHost.Pump(500)
                          Assert.Equal(1, Got.Count)
+                         ' A capturing handler, removed and added again, reports a click once.
+                         B.AddEventHandler("click", True)
+                         B.RemoveEventHandler("click")
+                         B.AddEventHandler("click", True)
+                         B.click()
+                         Assert.True(TestHost.WaitFor(Function() Got.Count = 2))
+                         TestHost.Pump(500)
+                         Assert.Equal(2, Got.Count)
                      End Sub)
     End Sub
 
@@ -90,6 +117,8 @@ Public Class DomTests
                              Dim T As CSInput = Doc.getElementById("t")
                              T.EnterText("typed")
                              Assert.Equal("typed", T.value)
+                             T.setRangeText("it's ", 0, 0)
+                             Assert.Equal("it's typed", T.value)
                              Dim C As CSInput = Doc.getElementById("c")
                              C.Checked = False
                              Assert.False(C.Checked)
@@ -101,15 +130,17 @@ Public Class DomTests
                              Assert.Equal("2", S.value)
                              Utilities.SelectByValue(S, "1")
                              Assert.Equal(0, S.selectedIndex)
+                             S.size = 3
+                             Assert.Equal(3, S.size)
                              Assert.Equal("Two", CType(S.options.namedItem("o2"), CSOption).text)
                              Dim F As CSForm = Doc.getElementById("f")
-                             Assert.Equal("typed", CType(F.elements.namedItem("t"), CSInput).value)
+                             Assert.Equal("it's typed", CType(F.elements.namedItem("t"), CSInput).value)
                              F.submit()
                              Assert.True(TestHost.WaitFor(Function() Sent IsNot Nothing))
                          End Sub)
             IO.File.Delete(File)
         End Using
-        Assert.Equal("?t=typed&s=1", Sent)
+        Assert.Equal("?t=it%27s+typed&s=1", Sent)
     End Sub
 
     <Fact>

@@ -234,10 +234,11 @@ Friend Class CSDOMHost
     End Sub
     Friend Sub WaitDOMConnected()
         Dim Task As New Task(Sub()
-                                 ' Polls every 10 ms. The wait is bounded by the 1000 passed to
+                                 ' Polls every 10 ms for as long as the wait, the 1000 passed to
                                  ' Utilities.Await, so callers may continue while IsDOMConnected
                                  ' is still False.
-                                 While Not IsDOMConnected
+                                 Dim Limit = Date.Now.AddMilliseconds(1000)
+                                 While Not IsDOMConnected AndAlso Date.Now < Limit
                                      System.Threading.Thread.Sleep(10)
                                  End While
                              End Sub)

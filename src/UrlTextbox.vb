@@ -80,8 +80,8 @@ Class UrlTextbox : Inherits ToolStripControlHost
         RaiseEvent ImageClicked()
     End Sub
     Private Sub Men_ItemClicked(sender As Object, e As ToolStripItemClickedEventArgs) Handles Men.ItemClicked
-        ' The last line of the item text is the URL.
-        Txt.Text = e.ClickedItem.Text.Split(vbLf).Last
+        ' The last line of the item text is the URL, with its "&" doubled for the menu.
+        Txt.Text = e.ClickedItem.Text.Split(vbLf).Last.Replace("&&", "&")
         RaiseEvent Navigate(Txt.Text)
     End Sub     '   激活建议
     Sub New()
@@ -144,7 +144,7 @@ Class UrlTextbox : Inherits ToolStripControlHost
             End If
             Men.Items(i).Select()
             ' Men.Text holds the highlighted suggestion's URL, which Enter and Tab read.
-            Men.Text = Men.Items(i).Text.Split(vbLf).Last
+            Men.Text = Men.Items(i).Text.Split(vbLf).Last.Replace("&&", "&")
         End If
     End Sub     '   切换自动完成
     Private Sub ShowSuggestions()
@@ -243,7 +243,7 @@ Class UrlTextbox : Inherits ToolStripControlHost
                     Dim Suggestion As New AutoUrlItem
                     With Suggestion
                         .Title = Item
-                        .Url = SearchUrl.Replace("{0}", Item.Replace(" ", "+"))
+                        .Url = SearchUrl.Replace("{0}", Uri.EscapeDataString(Item))
                         .Icon = My.Resources.search_24
                     End With
                     FindList.Add(Suggestion)

@@ -172,14 +172,14 @@ Public Class StripTests
         Dim Port = CType(Probe.LocalEndpoint, IPEndPoint).Port
         Probe.Stop()
         Dim Words = IO.Path.GetTempFileName()
-        IO.File.WriteAllLines(Words, {"hello", "world", "help"})
+        IO.File.WriteAllLines(Words, {"hello", "world", "help&care"})
         Dim Suggest = SuggestServer.Program.Start(Port, Words)
         Try
             TestHost.Run(
                 Sub()
                     CSNavStrip.SuggestUrl = $"http://127.0.0.1:{Port}/?hl={{0}}&q="
                     Utilities.AutoUrlItems = New List(Of AutoUrlItem) From {
-                        New AutoUrlItem With {.Title = "Helpdesk", .Url = "http://desk.test/", .Search = "helpdesk http://desk.test/"},
+                        New AutoUrlItem With {.Title = "Helpdesk", .Url = "http://desk.test/?a=1&b=2", .Search = "helpdesk http://desk.test/?a=1&b=2"},
                         New AutoUrlItem With {.Title = "Other", .Url = "http://other.test/", .Search = "other http://other.test/"}}
                     Dim Tabs = NewHost()
                     Dim Url = Box(Tabs)
@@ -190,8 +190,13 @@ Public Class StripTests
                     Txt.Text = "Hel"
                     Dim Men As ContextMenuStrip = GetType(UrlTextbox).GetField("_Men", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Url)
                     Assert.True(TestHost.WaitFor(Function() Men.Visible And Men.Items.Count = 3), Men.Items.Count.ToString)
-                    Assert.Equal({"Helpdesk" & vbLf & "http://desk.test/", "hello" & vbLf & "http://search.test/?q=hello", "help" & vbLf & "http://search.test/?q=help"},
+                    Assert.Equal({"Helpdesk" & vbLf & "http://desk.test/?a=1&&b=2", "hello" & vbLf & "http://search.test/?q=hello", "help&&care" & vbLf & "http://search.test/?q=help%26care"},
                                  Men.Items.Cast(Of ToolStripItem).Select(Function(I) I.Text))
+                    ' The visited page, picked with the arrow key and Tab, is put in the box.
+                    Dim Press = Sub(Key As Keys) GetType(TextBox).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Txt, {New KeyEventArgs(Key)})
+                    Press(Keys.Down)
+                    Press(Keys.Tab)
+                    Assert.Equal("http://desk.test/?a=1&b=2", Txt.Text)
                 End Sub)
         Finally
             Suggest.Close()

@@ -9,6 +9,7 @@ Partial Class AlertDlg
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            If disposing Then Path?.Dispose()
         Finally
             MyBase.Dispose(disposing)
         End Try

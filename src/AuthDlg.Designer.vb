@@ -8,6 +8,7 @@ Partial Class AuthDlg
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            If disposing Then Path?.Dispose()
         Finally
             MyBase.Dispose(disposing)
         End Try

@@ -13,7 +13,7 @@ Class CDMCallback
     Private _IsDisposed As Boolean
     Public ReadOnly Property IsDisposed As Boolean Implements IRegisterCdmCallback.IsDisposed
         Get
-            Return _IsDisposed
+            Return disposedValue
         End Get
     End Property
     ''' <summary>

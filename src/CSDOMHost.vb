@@ -207,7 +207,7 @@ Friend Class CSDOMHost
     Private Sub TmrClean_Tick(sender As Object, e As EventArgs) Handles TmrClean.Tick
         If DelQueue.Count Then
             Dim Scripts As New StringBuilder
-            Dim Id As String
+            Dim Id As String, Deleted = DelQueue.Count
             ' Every queued id is collected into one script, so a tick costs a single evaluation.
             Do While DelQueue.Count
                 Id = DelQueue.Dequeue
@@ -225,7 +225,7 @@ Friend Class CSDOMHost
                                       If Task.IsFaulted Then
                                           DOMBase.LogEvent(Task.Exception.Message)
                                       Else
-                                          Dim Stats = $"{DOMBase.Url.Host}: {Locals.ScriptsPending} scripts, {Events.Count} events, {DelQueue.Count} deleted, {Task.Result.Result} refs"
+                                          Dim Stats = $"{DOMBase.Url.Host}: {Locals.ScriptsPending} scripts, {Events.Count} events, {Deleted} deleted, {Task.Result.Result} refs"
                                           DOMBase.LogEvent(Stats)
                                       End If
                                   End Sub)

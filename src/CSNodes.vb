@@ -901,17 +901,17 @@ Public Class CSInput
             Dec("selectionStart") = value
         End Set
     End Property
-    Public Sub SetFiles(ByVal Files As String())
+    Public Function SetFiles(ByVal Files As String()) As Boolean
         Try
             ' Script cannot place local files in a file input, so the paths go to the DevTools
             ' DOM.setFileInputFiles command, which finds the input by its remote object id.
-            ' Any exception is only written to the console, so the caller cannot tell whether
-            ' the files were attached.
-            Utilities.Await(Of CefSharp.DevTools.DevToolsMethodResponse)(Me.DOMBase.DevTools.DOM.SetFileInputFilesAsync(Files, Nothing, Nothing, RemoteObject.ObjectId), 5000)
+            ' False when the command fails, throws (written to the console) or times out.
+            Return If(Utilities.Await(Of CefSharp.DevTools.DevToolsMethodResponse)(Me.DOMBase.DevTools.DOM.SetFileInputFilesAsync(Files, Nothing, Nothing, RemoteObject.ObjectId), 5000)?.Success, False)
         Catch ex As Exception
             Console.WriteLine(ex.Message)
+            Return False
         End Try
-    End Sub
+    End Function
     Public Sub setRangeText(ByVal Text As String, Optional ByVal SelectMode As Utilities.CSSelectMode = Utilities.CSSelectMode.preserve)
         ' Reads the current selectionStart and selectionEnd first, so Text replaces the
         ' selected part. With nothing selected both equal the caret position and Text is

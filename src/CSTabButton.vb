@@ -79,6 +79,8 @@ Public Class CSTabButton
 	End Sub
 	Private Sub Btn_Resize(sender As Object, e As EventArgs) Handles Btn.Resize
 		TruncateText()
+		BorderPath?.Dispose()
+		SmoothPath?.Dispose()
 		BorderPath = Utilities.TabPath(Size, BorderRadius + 1)
 		' The clip region is one pixel larger with a tighter radius than the border path. Paint
 		' draws it in the strip's back colour first, then the border over it, to soften the
@@ -87,7 +89,10 @@ Public Class CSTabButton
 		' The region is made from a closed copy: Mono's GDI+ fills no area for an open figure.
 		Dim Shape = CType(SmoothPath.Clone(), Drawing2D.GraphicsPath)
 		Shape.CloseFigure()
+		Dim OldRegion = Btn.Region
 		Btn.Region = New Region(Shape)
+		OldRegion?.Dispose()
+		Shape.Dispose()
 	End Sub
 	Private Sub Lbl_Click(sender As Object, e As EventArgs) Handles Lbl.Click
 		Owner.CloseTab((Me))
@@ -176,6 +181,8 @@ Public Class CSTabButton
 		HoverColor = Owner.TabHoverColor
 		ActiveColor = Owner.TabActiveColor
 		BorderRadius = Owner.TabCornerRadius
+		BorderPen?.Dispose()
+		SmoothPen?.Dispose()
 		BorderPen = New Pen(Owner.TabBorderColor, 1)
 		SmoothPen = New Pen(Owner.BackColor, 1)
 		SetBackColor()

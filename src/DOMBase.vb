@@ -215,7 +215,7 @@ Public Class DOMBase
         End Set
     End Property
     Public Sub LoadHTML(Html As String)
-        Dim Path As String = String.Format("{0}.html", IO.Path.GetTempFileName)
+        Dim Path As String = String.Format("{0}.html", IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetRandomFileName))
         IO.File.WriteAllText(Path, Html)
         Dim Url As String = New Uri(Path).ToString()
         If Browser Is Nothing Then
@@ -330,7 +330,7 @@ Public Class DOMBase
         StartMonitor(Query, 1000)
     End Sub
     Public Sub StartMonitor(Query As String, TimeOut As Integer)
-        If DOMHost.IsDOMConnected Then Browser.ExecuteScriptAsync(String.Format("DOM.StartMonitor(""{0}"",{1})", Query, TimeOut))
+        If DOMHost.IsDOMConnected Then Browser.ExecuteScriptAsync(String.Format("DOM.StartMonitor(""{0}"",{1})", Utilities.EscapeD(Query), TimeOut))
     End Sub
     Public Sub StartMonitor(TimeOut As Integer)
         StartMonitor("body", TimeOut)

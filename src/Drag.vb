@@ -33,5 +33,6 @@ Friend Class Drag : Inherits Form
             TabStrip.Items.Insert(Index, Tab)
         End If
         Close()
+        BackgroundImage.Dispose()
     End Sub
 End Class

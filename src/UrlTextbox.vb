@@ -46,9 +46,9 @@ Class UrlTextbox : Inherits ToolStripControlHost
             FindList = New List(Of AutoUrlItem)
             If SuggestSearch Then
                 ' When a request is already running, none is started. The running request's
-                ' completion builds the list using the current FindText.
+                ' completion asks again for the current FindText when it was made for other text.
                 If Not Web.IsBusy Then Web.DownloadStringAsync(
-                    New Uri(String.Format(CSNavStrip.SuggestUrl, Instance.SuggestLanguage) & Uri.EscapeDataString(FindText)))
+                    New Uri(String.Format(CSNavStrip.SuggestUrl, Instance.SuggestLanguage) & Uri.EscapeDataString(FindText)), FindText)
             Else
                 GetUrlSuggestions(8)
                 ShowSuggestions()
@@ -223,14 +223,15 @@ Class UrlTextbox : Inherits ToolStripControlHost
         If Txt.Focused Then GetSuggestions()
     End Sub     '   获取自动完成建议
     ''' <summary>
-    ''' Reading e.Result throws when the download failed or was cancelled. The empty Catch then lets
-    ''' ShowSuggestions run with whatever FindList already holds.
+    ''' A download that failed or was cancelled gives no terms, so history alone fills the list. The
+    ''' empty Catch lets ShowSuggestions run with whatever FindList already holds.
     ''' </summary>
     Private Sub Web_DownloadStringCompleted(sender As Object, e As DownloadStringCompletedEventArgs) Handles Web.DownloadStringCompleted
+        If CStr(e.UserState) <> FindText Then GetSuggestions() : Return
         Try
             ' The raw response is wrapped as the value of a "words" property so FromJson receives
             ' an object; element 1 of that array is read as the list of suggested terms.
-            Dim x = FromJson($"{{words:{e.Result}}}")
+            Dim x = If(e.Error Is Nothing AndAlso Not e.Cancelled, FromJson($"{{words:{e.Result}}}"), Nothing)
             If x Is Nothing Then
                 ' When the response does not parse, history alone may fill all 8 slots.
                 GetUrlSuggestions(8)

@@ -234,11 +234,10 @@ Public Module Utilities
     ''' </summary>
     Friend Sub SetValue(Data As Dictionary(Of String, Object), Key As String, Value As Object)
         Dim Parts() As String = Key.Split("."c)
-        For Each TmpKey In Parts
-            Key = TmpKey
-            ' Segments are compared by value, so a segment equal to the last one, as in "x.x", is
-            ' taken as the final key and no nesting occurs.
-            If Key = Parts.Last Then
+        For I = 0 To Parts.Length - 1
+            Key = Parts(I)
+            ' The last segment is found by its position, so "x.x" sets Data("x")("x").
+            If I = Parts.Length - 1 Then
                 If Data.ContainsKey(Key) Then
                     Data(Key) = Value
                 Else
@@ -328,8 +327,8 @@ Public Module Utilities
     End Function
 
     Public Function ToBase64(Text As String) As String
-        ' Encoding.ASCII turns each non-ASCII character into "?" before encoding.
-        Return Convert.ToBase64String(Encoding.ASCII.GetBytes(Text))
+        ' The text is encoded as UTF-8, so non-ASCII characters keep their bytes.
+        Return Convert.ToBase64String(Encoding.UTF8.GetBytes(Text))
     End Function
 
     Public Delegate Function DecryptCallback(Encrypted As String) As String
@@ -424,16 +423,18 @@ Public Module Utilities
     End Function
 
     ''' <summary>
-    ''' Errors are swallowed, so the caller cannot tell whether the file was written.
+    ''' False when the file could not be written.
     ''' </summary>
-    Friend Sub SaveData(Data As Object, Path As String)
+    Friend Function SaveData(Data As Object, Path As String) As Boolean
         Try
             Dim Serializer As New JavaScriptSerializer()
             Dim Text As String = Serializer.Serialize(Data)
             File.WriteAllText(Path, Text)
+            Return True
         Catch
+            Return False
         End Try
-    End Sub
+    End Function
 
     Public Structure JavascriptMessageArgs
         Public Message As Object
@@ -526,9 +527,10 @@ Public Module Utilities
         Using Client As New Net.WebClient()
             Try
                 Using Stream As IO.Stream = Client.OpenRead(Url)
-                    Dim Icon As Image = Image.FromStream(Stream)
-                    Stream.Close()
-                    Return New Drawing.Bitmap(Icon, 24, 24)
+                    Using Icon As Image = Image.FromStream(Stream)
+                        Stream.Close()
+                        Return New Drawing.Bitmap(Icon, 24, 24)
+                    End Using
                 End Using
             Catch Ex As Exception
                 Return My.Resources.Internet_24
@@ -568,6 +570,9 @@ Public Module Utilities
     ''' </summary>
     Friend Function UnEscape(Text As String) As String
         If Text > "" Then
+            ' One quote is taken from each end before decoding: input "ab" with its surrounding
+            ' quotes returns ab, and escaped quotes stay.
+            If Text.Length > 1 AndAlso Text.StartsWith(QT) AndAlso Text.EndsWith(QT) Then Text = Text.Substring(1, Text.Length - 2)
             Dim Result As New Global.System.Text.StringBuilder()
             For X As Integer = 0 To Text.Count - 1
                 If CStr(Text(X)) = "\" Then
@@ -591,9 +596,7 @@ Public Module Utilities
                     Result.Append(Text(X))
                 End If
             Next
-            ' Doubled quotes collapse to one, then every leading and trailing quote is trimmed.
-            ' Input "ab" with its surrounding quotes returns ab.
-            Return Result.Replace(QT & QT, QT).ToString.Trim(ControlChars.Quote)
+            Return Result.ToString
         Else
             Return ""
         End If

@@ -833,7 +833,8 @@ Public Class CSInput
     End Property
     Property min As Decimal
         Get
-            Return Dec("min")
+            ' The page gives min as text, which is written with a point whatever the culture.
+            Return Decimal.Parse(Txt("min"), CultureInfo.InvariantCulture)
         End Get
         Set(ByVal value As Decimal)
             Dec("min") = value

@@ -5,51 +5,46 @@ Public Class CanvasTableTests
         TestHost.Run(
             Sub()
                 ' Under a culture that writes decimals with a comma, as a program may run.
-                Dim Culture = Threading.Thread.CurrentThread.CurrentCulture
                 Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
-                Try
-                    Dim View = TestHost.NewView(Of DOMBase)()
-                    TestHost.Load(View, "<canvas id=c width=100 height=20></canvas>")
-                    Dim Pixel = Function(X As Integer) CStr(View.Evaluate($"Array.from(document.getElementById('c').getContext('2d').getImageData({X},5,1,1).data).join()"))
-                    Dim Canvas = CType(View.document.getElementById("c"), CSCanvas)
-                    Dim Ctx = Canvas.getContext("2d")
-                    Ctx.DeferRendering()
-                    Ctx.fillStyle = "rgb(255,0,0)"
-                    Ctx.fillRect(0, 0, 10, 10)
-                    Ctx.fillRect(60.5, 0, 9.5, 10)
-                    Dim Path = Ctx.createPath2D, Square = Ctx.createPath2D
-                    Square.rect(20, 0, 10, 10)
-                    Path.addPath(Square)
-                    Path.arc(85, 5, 4, 0, 6.2832)
-                    Ctx.fillStyle = "rgb(0,0,255)"
-                    Ctx.fill(Path)
-                    Dim Grad = Ctx.createLinearGradient(40, 0, 60, 0)
-                    Grad.addColorStop(0, "rgb(0,255,0)")
-                    Grad.addColorStop(0.5, "rgb(0,255,0)")
-                    Grad.addColorStop(0.5, "rgb(255,255,0)")
-                    Ctx.fillStyle = Grad
-                    Ctx.fillRect(40, 0, 20, 10)
-                    Assert.Equal("0,0,0,0", Pixel(5))
-                    Ctx.ApplyRendering()
-                    Assert.Equal("255,0,0,255", Pixel(5))
-                    Assert.Equal("0,0,255,255", Pixel(25))
-                    Assert.Equal("0,255,0,255", Pixel(44))
-                    Assert.Equal("255,255,0,255", Pixel(56))
-                    Assert.Equal("255,0,0,255", Pixel(65))
-                    Assert.Equal("0,0,255,255", Pixel(85))
-                    Assert.True(Ctx.isPointInPath(Path, 25, 5))
-                    Ctx.globalAlpha = 0.5
-                    Assert.Equal(0.5D, Ctx.globalAlpha)
-                    Ctx.imageSmoothingEnabled = False
-                    Assert.False(Ctx.imageSmoothingEnabled)
-                    Ctx.font = "20px sans-serif"
-                    Assert.InRange(Ctx.measureText("It's here").width, 20D, 100D)
-                    Dim Img = Ctx.createImageData(2, 3)
-                    Assert.Equal(New Byte(23) {}, Img.data)
-                    Assert.True(Ctx.canvas.Equals(Canvas))
-                Finally
-                    Threading.Thread.CurrentThread.CurrentCulture = Culture
-                End Try
+                Dim View = TestHost.NewView(Of DOMBase)()
+                TestHost.Load(View, "<canvas id=c width=100 height=20></canvas>")
+                Dim Pixel = Function(X As Integer) CStr(View.Evaluate($"Array.from(document.getElementById('c').getContext('2d').getImageData({X},5,1,1).data).join()"))
+                Dim Canvas = CType(View.document.getElementById("c"), CSCanvas)
+                Dim Ctx = Canvas.getContext("2d")
+                Ctx.DeferRendering()
+                Ctx.fillStyle = "rgb(255,0,0)"
+                Ctx.fillRect(0, 0, 10, 10)
+                Ctx.fillRect(60.5, 0, 9.5, 10)
+                Dim Path = Ctx.createPath2D, Square = Ctx.createPath2D
+                Square.rect(20, 0, 10, 10)
+                Path.addPath(Square)
+                Path.arc(85, 5, 4, 0, 6.2832)
+                Ctx.fillStyle = "rgb(0,0,255)"
+                Ctx.fill(Path)
+                Dim Grad = Ctx.createLinearGradient(40, 0, 60, 0)
+                Grad.addColorStop(0, "rgb(0,255,0)")
+                Grad.addColorStop(0.5, "rgb(0,255,0)")
+                Grad.addColorStop(0.5, "rgb(255,255,0)")
+                Ctx.fillStyle = Grad
+                Ctx.fillRect(40, 0, 20, 10)
+                Assert.Equal("0,0,0,0", Pixel(5))
+                Ctx.ApplyRendering()
+                Assert.Equal("255,0,0,255", Pixel(5))
+                Assert.Equal("0,0,255,255", Pixel(25))
+                Assert.Equal("0,255,0,255", Pixel(44))
+                Assert.Equal("255,255,0,255", Pixel(56))
+                Assert.Equal("255,0,0,255", Pixel(65))
+                Assert.Equal("0,0,255,255", Pixel(85))
+                Assert.True(Ctx.isPointInPath(Path, 25, 5))
+                Ctx.globalAlpha = 0.5
+                Assert.Equal(0.5D, Ctx.globalAlpha)
+                Ctx.imageSmoothingEnabled = False
+                Assert.False(Ctx.imageSmoothingEnabled)
+                Ctx.font = "20px sans-serif"
+                Assert.InRange(Ctx.measureText("It's here").width, 20D, 100D)
+                Dim Img = Ctx.createImageData(2, 3)
+                Assert.Equal(New Byte(23) {}, Img.data)
+                Assert.True(Ctx.canvas.Equals(Canvas))
             End Sub)
     End Sub
 

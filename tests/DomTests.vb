@@ -104,7 +104,7 @@ Public Class DomTests
     Public Sub FillsAndSubmitsAForm()
         Dim Sent As String = Nothing
         Dim Html = "<form id='f' action='/sent'><input id='t' name='t' value='old'><input id='c' type='checkbox' checked>" &
-                   "<input id='u' type='file'><select id='s' name='s'><option value='1'>One</option><option id='o2' value='2'>Two</option></select></form>"
+                   "<input id='u' type='file'><input id='n' type='number' min='0.5'><select id='s' name='s'><option value='1'>One</option><option id='o2' value='2'>Two</option></select></form>"
         Using Server As New TestServer(Sub(C)
                                            If C.Request.Url.AbsolutePath = "/sent" Then Sent = C.Request.Url.Query
                                            TestServer.Reply(C, Html)
@@ -133,6 +133,8 @@ Public Class DomTests
                              S.size = 3
                              Assert.Equal(3, S.size)
                              Assert.Equal("Two", CType(S.options.namedItem("o2"), CSOption).text)
+                             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE") ' as a program may run
+                             Assert.Equal(0.5D, CType(Doc.getElementById("n"), CSInput).min)
                              Dim F As CSForm = Doc.getElementById("f")
                              Assert.Equal("it's typed", CType(F.elements.namedItem("t"), CSInput).value)
                              F.submit()

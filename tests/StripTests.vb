@@ -185,6 +185,7 @@ Public Class StripTests
                     Dim Url = Box(Tabs)
                     Nav(Tabs).SearchUrl = "http://search.test/?q={0}"
                     Dim Txt = Url.Control.Controls.OfType(Of TextBox).First
+                    Cursor.Position = Point.Empty ' where an earlier test left it, it could pick an item by hovering
                     Txt.Focus()
                     Assert.True(TestHost.WaitFor(Function() Txt.Focused, 5000))
                     Txt.Text = "Hel"

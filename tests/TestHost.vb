@@ -24,11 +24,13 @@ Public Module TestHost
         Dim Failure As Exception = Nothing
         Dim Done As New ManualResetEventSlim
         Queue.Add(Sub()
+                      Dim Culture = Thread.CurrentThread.CurrentCulture
                       Try
                           Body()
                       Catch Ex As Exception
                           Failure = Ex
                       Finally
+                          Thread.CurrentThread.CurrentCulture = Culture ' a body may set its own
                           For Each Shown As Form In Application.OpenForms.Cast(Of Form).ToList()
                               Shown.Dispose()
                           Next

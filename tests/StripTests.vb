@@ -30,11 +30,16 @@ Public Class StripTests
         Return Nav(Tabs).Items.OfType(Of UrlTextbox).First
     End Function
 
+    ''' <summary>Presses Key in the address box.</summary>
+    Private Shared Sub Press(Tabs As CSTabStrip, Key As Keys)
+        Dim Txt = Box(Tabs).Control.Controls.OfType(Of TextBox).First
+        GetType(TextBox).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Txt, {New KeyEventArgs(Key)})
+    End Sub
+
     ''' <summary>Types Text into the address box and presses Enter.</summary>
     Private Shared Sub Enter(Tabs As CSTabStrip, Text As String)
-        Dim Txt = Box(Tabs).Control.Controls.OfType(Of TextBox).First
-        Txt.Text = Text
-        GetType(TextBox).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Txt, {New KeyEventArgs(Keys.Enter)})
+        Box(Tabs).Control.Controls.OfType(Of TextBox).First.Text = Text
+        Press(Tabs, Keys.Enter)
     End Sub
 
     Private Shared Function Titled(Context As HttpListenerContext) As String
@@ -194,9 +199,8 @@ Public Class StripTests
                     Assert.Equal({"Helpdesk" & vbLf & "http://desk.test/?a=1&&b=2", "hello" & vbLf & "http://search.test/?q=hello", "help&&care" & vbLf & "http://search.test/?q=help%26care"},
                                  Men.Items.Cast(Of ToolStripItem).Select(Function(I) I.Text))
                     ' The visited page, picked with the arrow key and Tab, is put in the box.
-                    Dim Press = Sub(Key As Keys) GetType(TextBox).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Txt, {New KeyEventArgs(Key)})
-                    Press(Keys.Down)
-                    Press(Keys.Tab)
+                    Press(Tabs, Keys.Down)
+                    Press(Tabs, Keys.Tab)
                     Assert.Equal("http://desk.test/?a=1&b=2", Txt.Text)
                 End Sub)
         Finally

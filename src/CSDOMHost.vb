@@ -353,7 +353,7 @@ Friend Class CSDOMHost
             End If
         End If
     End Sub
-    Sub raiseDOMEvent(Name As String, Data As [Object])
+    Sub raiseDOMEvent(Name As String, Data As Object)
         Try
             DOMBase.Invoke(Sub()
                                If Browser.IsBrowserInitialized Then

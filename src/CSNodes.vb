@@ -16,7 +16,7 @@ Public Class CSSelection
     End Property
     ReadOnly Property anchorOffset As Integer
         Get
-            Return [Int]("anchorOffset")
+            Return Int("anchorOffset")
         End Get
     End Property
     Public Sub collapse(ByVal RefNode As CSNode, Optional ByVal Offset As Integer = 0)
@@ -52,7 +52,7 @@ Public Class CSSelection
     End Property
     ReadOnly Property focusOffset As Integer
         Get
-            Return [Int]("focusOffset")
+            Return Int("focusOffset")
         End Get
     End Property
     Public Function getRangeAt(ByVal Index As Integer) As CSRange
@@ -75,7 +75,7 @@ Public Class CSSelection
     End Sub
     ReadOnly Property rangeCount As Integer
         Get
-            Return [Int]("rangeCount")
+            Return Int("rangeCount")
         End Get
     End Property
     Public Sub removeAllRanges()
@@ -187,7 +187,7 @@ Public Class CSEvaluateList
 
     ReadOnly Property Length As Integer
         Get
-            Return [Int]("snapshotLength")
+            Return Int("snapshotLength")
         End Get
     End Property
 
@@ -206,7 +206,7 @@ Partial Public Class CSDocumentFragment
     End Sub
     ReadOnly Property childElementCount As Integer
         Get
-            Return [Int]("childElementCount")
+            Return Int("childElementCount")
         End Get
     End Property
     ReadOnly Property Children As CSHTMLList
@@ -218,7 +218,7 @@ Partial Public Class CSDocumentFragment
     ''' Retrieves and returns the CSHTMLElement matching the XPath criterion.  Or NULL if it is not found.
     ''' </summary>
     ''' <param name="XPath">A valid XPath expression.</param>
-    Default ReadOnly Property [Evaluate](ByVal XPath As String) As CSHTMLElement
+    Default ReadOnly Property Evaluate(ByVal XPath As String) As CSHTMLElement
         Get
             ' For node sets the default result type of evaluate is an iterator, so iterateNext
             ' gives the first match in document order, or null when nothing matches. The XPath
@@ -312,7 +312,7 @@ Public Class CSNodeList
 
     ReadOnly Property length As Integer
         Get
-            Return [Int]("length")
+            Return Int("length")
         End Get
     End Property
 
@@ -341,7 +341,7 @@ Public Class CSList
     End Property
     ReadOnly Property length As Integer
         Get
-            Return [Int]("length")
+            Return Int("length")
         End Get
     End Property
     Friend Sub New(ByVal browser As DOMBase)
@@ -379,7 +379,7 @@ Public Class CSOptionList
     End Property
     ReadOnly Property length As Integer
         Get
-            Return [Int]("length")
+            Return Int("length")
         End Get
     End Property
 
@@ -418,7 +418,7 @@ Public Class CSOption
     End Property
     ReadOnly Property index As Integer
         Get
-            Return [Int]("index")
+            Return Int("index")
         End Get
     End Property
     ReadOnly Property label As String
@@ -485,7 +485,7 @@ Public Class CSWindowList
     End Property
     ReadOnly Property length As Integer
         Get
-            Return [Int]("length")
+            Return Int("length")
         End Get
     End Property
     Friend Sub New(ByVal browser As DOMBase)
@@ -799,10 +799,10 @@ Public Class CSInput
     End Property
     Property height As Integer
         Get
-            Return [Int]("height")
+            Return Int("height")
         End Get
         Set(ByVal value As Integer)
-            [Int]("height") = value
+            Int("height") = value
         End Set
     End Property
     Property indeterminate As Boolean
@@ -966,10 +966,10 @@ Public Class CSInput
     End Property
     Property width As Integer
         Get
-            Return [Int]("width")
+            Return Int("width")
         End Get
         Set(ByVal value As Integer)
-            [Int]("width") = value
+            Int("width") = value
         End Set
     End Property
 End Class

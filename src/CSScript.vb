@@ -1110,7 +1110,7 @@ Public Class CSStyle
             Txt("speechRate") = Value
         End Set
     End Property
-    Public Property [stress] As String
+    Public Property stress As String
         Get
             Return Txt("stress")
         End Get

@@ -11,13 +11,13 @@ Public Class CSTableRow
         Get
             ' Counts across the whole table, including the head and foot. It is -1 when the row is
             ' in no table.
-            Return [Int]("rowIndex")
+            Return Int("rowIndex")
         End Get
     End Property
     Public ReadOnly Property sectionRowIndex As Integer
         Get
             ' Counts only within the row's own section.
-            Return [Int]("sectionRowIndex")
+            Return Int("sectionRowIndex")
         End Get
     End Property
     Public ReadOnly Property cells() As CSHTMLList

@@ -148,12 +148,12 @@ Public Class CSWindow
     End Property
     Public ReadOnly Property outerHeight As Integer
         Get
-            Return [Int]("outerHeight")
+            Return Int("outerHeight")
         End Get
     End Property
     Public ReadOnly Property outerWidth As Integer
         Get
-            Return [Int]("outerWidth")
+            Return Int("outerWidth")
         End Get
     End Property
     Public ReadOnly Property owner As CSWindow
@@ -164,32 +164,32 @@ Public Class CSWindow
 
     Public ReadOnly Property pageOffsetX As Integer
         Get
-            Return [Int]("pageXOffset")
+            Return Int("pageXOffset")
         End Get
     End Property
     Public ReadOnly Property pageOffsetY As Integer
         Get
-            Return [Int]("pageYOffset")
+            Return Int("pageYOffset")
         End Get
     End Property
     Public ReadOnly Property screenX As Integer
         Get
-            Return [Int]("screenX")
+            Return Int("screenX")
         End Get
     End Property
     Public ReadOnly Property screenY As Integer
         Get
-            Return [Int]("screenY")
+            Return Int("screenY")
         End Get
     End Property
     Public ReadOnly Property scrollX As Integer
         Get
-            Return [Int]("scrollX")
+            Return Int("scrollX")
         End Get
     End Property
     Public ReadOnly Property scrollY As Integer
         Get
-            Return [Int]("scrollY")
+            Return Int("scrollY")
         End Get
     End Property
     Public Property status As String

@@ -143,7 +143,7 @@ Public Class CSElement
   Public Sub append(Node As CSNode)
     Exec($".append({Node.JSRef})")
   End Sub
-  Default Public ReadOnly Property [attribute](Index As Integer) As CSAttribute
+  Default Public ReadOnly Property attribute(Index As Integer) As CSAttribute
     Get
       Return DOMHost.NewAttribute(JSRef, Index)
     End Get
@@ -214,7 +214,7 @@ Public Class CSElement
   End Property
   Public ReadOnly Property getAttribute(Name As String) As String
     Get
-      Return [Eval]($".getAttribute('{Name}')")
+      Return Eval($".getAttribute('{Name}')")
     End Get
   End Property
   Public ReadOnly Property getBoundingClientRect As Rectangle
@@ -269,7 +269,7 @@ Public Class CSElement
   End Sub
 
   Public Function Invoke(Action As String) As String
-    Return [Eval]($".{Action}")
+    Return Eval($".{Action}")
   End Function
   Public ReadOnly Property lastElementChild As CSHTMLElement
     Get

@@ -22,7 +22,7 @@ Friend Class CSDOMHost
     ''' </summary>
     Private Events As New Dictionary(Of String, [Delegate])
     Private WithEvents TmrClean As New Windows.Forms.Timer
-    Private Task1 As New WaitTask(Nothing)
+    Private Waiter As New WaitTask(Nothing)
     Private Connecting As Task = Task.FromResult(True)
     Private WithEvents Browser As ChromiumWebBrowser
     ''' <summary>
@@ -159,7 +159,7 @@ Friend Class CSDOMHost
         End If
     End Function
     Function EvaluateSync(Script As String) As String
-        Return Task1.Wait(EvaluateAsync(Script))
+        Return Waiter.Wait(EvaluateAsync(Script))
     End Function
     Sub eventHandler(Ref As String, Type As String)
         If Browser.IsBrowserInitialized Then

@@ -112,7 +112,7 @@ Public Class CSMutationList
     ''' The non-generic For Each path shares the generic enumerator, so both give the same
     ''' records.
     ''' </summary>
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+    Private Function IEnumerable_GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Return GetEnumerator()
     End Function
 

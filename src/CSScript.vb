@@ -14,19 +14,19 @@ Public Class CSScript
     ''' </summary>
     Friend DeferObj As Boolean
     Friend Deferred As New Text.StringBuilder()
-    Private ReadOnly Property Task1 As WaitTask
+    Private ReadOnly Property ExecuteWaiter As WaitTask
         Get
             ' A Static local in an instance member belongs to that instance, so each CSScript gets
             ' its own waiter, created on first use. Execute uses this one and ExecuteSync uses
-            ' Task2, so the two never share a WaitTask.
-            Static Waiter1 As New WaitTask(Nothing)
-            Return Waiter1
+            ' SyncWaiter, so the two never share a WaitTask.
+            Static Waiter As New WaitTask(Nothing)
+            Return Waiter
         End Get
     End Property
-    Private ReadOnly Property Task2 As WaitTask
+    Private ReadOnly Property SyncWaiter As WaitTask
         Get
-            Static Waiter2 As New WaitTask(Nothing)
-            Return Waiter2
+            Static Waiter As New WaitTask(Nothing)
+            Return Waiter
         End Get
     End Property
 
@@ -111,7 +111,7 @@ Public Class CSScript
         Execute(String.Format("{0}{1}", JSRef, Script))
     End Sub
     Friend Function Execute(ByVal Script As String) As String
-        Return Task1.Wait(ExecuteAsync(Script))
+        Return ExecuteWaiter.Wait(ExecuteAsync(Script))
     End Function
     Friend Function ExecuteAsync(ByVal Script As String) As Task(Of CefSharp.JavascriptResponse)
         If DOMBase.CanExecuteScript Then
@@ -127,7 +127,7 @@ Public Class CSScript
         Return Nothing
     End Function
     Friend Function ExecuteSync(ByVal Script As String) As String
-        Return Task2.Wait(ExecuteAsync(Script))
+        Return SyncWaiter.Wait(ExecuteAsync(Script))
     End Function
     Friend Function ExecuteWait(ByVal Script As String) As String
         ' Same path as Evaluate, but passes -1 to Utilities.Await instead of 5000.
@@ -173,7 +173,7 @@ Public Class CSScript
         Get
             ' Evaluated once per instance on first read and then kept. Later reads return that
             ' first result even if DOM.Ref now holds a different object under this key.
-            Static robj As Object = Task1.Wait(DOMBase.DevTools.Runtime.EvaluateAsync(JSRef)).Result
+            Static robj As Object = ExecuteWaiter.Wait(DOMBase.DevTools.Runtime.EvaluateAsync(JSRef)).Result
             Return robj
         End Get
     End Property

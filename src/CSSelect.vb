@@ -20,7 +20,7 @@ Public Class CSSelect
 
 #End Region
 
-#Region "Properites"
+#Region "Properties"
     Public Property disabled As Boolean
         Get
             Return Bool("disabled")

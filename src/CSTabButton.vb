@@ -32,7 +32,7 @@ Public Class CSTabButton
 			SetBackColor()
 		End Set
 	End Property
-	Private Sub AddButton_OwnerChanged(sender As Object, e As EventArgs) Handles Me.OwnerChanged
+	Private Sub CSTabButton_OwnerChanged(sender As Object, e As EventArgs) Handles Me.OwnerChanged
 		If Owner IsNot Nothing Then
 			AddHandler Owner.TabColorChanged, AddressOf TabColorChanged
 			TabColorChanged()
@@ -203,11 +203,11 @@ Public Class CSTabButton
 			' pixels of text.
 			Dim dispw = Btn.Width - 60
 			Dim temp As String = " "
-			Using a = Btn.CreateGraphics
+			Using G = Btn.CreateGraphics
 				For Each c In _Text
 					' The width is checked before a character is added, so the text can run one
 					' character past the limit.
-					If a.MeasureString(temp, Btn.Font).Width > dispw Then Exit For
+					If G.MeasureString(temp, Btn.Font).Width > dispw Then Exit For
 					temp &= c
 				Next
 				Btn.Text = temp

@@ -102,8 +102,8 @@ Public Class DOMBase
     End Property
     Public ReadOnly Property DevTools As DevToolsClient
         Get
-            Static x = Browser.GetDevToolsClient
-            Return x
+            Static Client = Browser.GetDevToolsClient
+            Return Client
         End Get
     End Property
     Public ReadOnly Property document As CSDocument

@@ -6,7 +6,7 @@ Class UrlTextbox : Inherits ToolStripControlHost
     Event Navigate(Url As String)
     Event ImageClicked()
     Friend SearchUrl As String         '   搜索地址(不带%s)
-    Friend SuggestVisted As Boolean = True  '   自动建议访问历史
+    Friend SuggestVisited As Boolean = True  '   自动建议访问历史
     Friend SuggestSearch As Boolean = True  '   自动建议搜索建议
     Dim Path As GraphicsPath
     Dim BackBrush As SolidBrush = Brushes.White
@@ -58,7 +58,7 @@ Class UrlTextbox : Inherits ToolStripControlHost
         End If
     End Sub     '   获取建议
     Private Sub GetUrlSuggestions(Count As Integer)
-        If SuggestVisted Then
+        If SuggestVisited Then
             For Each Item In AutoUrlList
                 If Item.Search.Contains(FindText) Then
                     ' Checking before adding caps the list at Count entries.
@@ -121,30 +121,29 @@ Class UrlTextbox : Inherits ToolStripControlHost
     End Sub
     Private Sub SelectMenu(key As Keys)
         If Men.Visible Then
-            Dim i, ii As Integer
-            ii = Men.Items.Count - 1
-            i = 0
-            ' When no item is selected, the loop leaves i one past the end. Down then wraps to the
+            Dim Index, Last As Integer
+            Last = Men.Items.Count - 1
+            ' When no item is selected, the loop leaves Index one past the end. Down then wraps to the
             ' first item and Up goes to the last.
-            For i = 0 To ii
-                If Men.Items(i).Selected Then Exit For
+            For Index = 0 To Last
+                If Men.Items(Index).Selected Then Exit For
             Next
             If key = Keys.Down Then
-                If i >= ii Then
-                    i = 0
+                If Index >= Last Then
+                    Index = 0
                 Else
-                    i += 1
+                    Index += 1
                 End If
             ElseIf key = Keys.Up Then
-                If i > 0 Then
-                    i -= 1
+                If Index > 0 Then
+                    Index -= 1
                 Else
-                    i = ii
+                    Index = Last
                 End If
             End If
-            Men.Items(i).Select()
+            Men.Items(Index).Select()
             ' Men.Text holds the highlighted suggestion's URL, which Enter and Tab read.
-            Men.Text = Men.Items(i).Text.Split(vbLf).Last.Replace("&&", "&")
+            Men.Text = Men.Items(Index).Text.Split(vbLf).Last.Replace("&&", "&")
         End If
     End Sub     '   切换自动完成
     Private Sub ShowSuggestions()

@@ -122,8 +122,8 @@ Public Class CSHTMLElement
         Get
             ' A Static local in an instance member is created once per instance, so every later
             ' read returns the same wrapper of the element's live style object.
-            Static pStyle As Object = New CSStyle(Me).CreateJSRef($"={JSRef}.style")
-            Return CType(pStyle, CSStyle)
+            Static pStyle As CSStyle = New CSStyle(Me).CreateJSRef($"={JSRef}.style")
+            Return pStyle
         End Get
     End Property
     ''' <summary>The textContent property of the Node interface represents the text content of the node and its descendants</summary>

@@ -667,7 +667,7 @@ Public Class CSInput
     Inherits CSHTMLElement
     Property [readOnly] As Boolean
         Get
-            Return (Bool("readOnly"))
+            Return Bool("readOnly")
         End Get
         Set(ByVal value As Boolean)
             Bool("readOnly") = value

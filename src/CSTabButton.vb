@@ -1,8 +1,8 @@
 Public Class CSTabButton
 	Inherits ToolStripControlHost
 
-	Private Property ActiveColor As Object
-	Private Property HoverColor As Object
+	Private Property ActiveColor As Color
+	Private Property HoverColor As Color
 	Private Property BackColor As Color
 	Private Property BorderColor As Color
 	Private Property BorderRadius As Integer = 5
@@ -95,7 +95,7 @@ Public Class CSTabButton
 		Shape.Dispose()
 	End Sub
 	Private Sub Lbl_Click(sender As Object, e As EventArgs) Handles Lbl.Click
-		Owner.CloseTab((Me))
+		Owner.CloseTab(Me)
 		Instance.InstanceAuto.CloseAutoDlg()
 	End Sub
 	Private Sub Lbl_MouseEnter(sender As Object, e As EventArgs) Handles Lbl.MouseEnter

@@ -51,7 +51,7 @@ Public Class CSDocument
   ''' </summary>
   Default Public ReadOnly Property createElement(TagName As String) As CSHTMLElement
     Get
-      Return (DOMHost.NewElement($"={JSRef}.createElement('{TagName}')"))
+      Return DOMHost.NewElement($"={JSRef}.createElement('{TagName}')")
     End Get
   End Property
 
@@ -277,7 +277,7 @@ Public Class CSElement
     End Get
   End Property
   Public Function matches(selector As String) As Boolean
-    Return DirectCast(Me, CSScript)($"matches('{selector}')")
+    Return Bool($"matches('{selector}')")
   End Function
   Public Property name As String
     Get
@@ -386,8 +386,7 @@ Public Class CSElement
       ' -1 and nothing is yielded. Enumeration is lazy, so each new pass over attributes asks
       ' for the count again.
       For index = 0 To Int("attributes.length") - 1
-        Dim attr = DOMHost.NewAttribute(JSRef, index)
-        Yield attr
+        Yield DOMHost.NewAttribute(JSRef, index)
       Next
     End Get
   End Property

@@ -25,7 +25,7 @@ Public Module Utilities
     ''' Tls, Tls11 and Tls12 are combined into one flag set. SetSecurity replaces any other setting
     ''' with exactly these three, including a setting that has extra protocols.
     ''' </summary>
-    Private Const TLSAll As Integer = CInt(SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12)
+    Private Const TLSAll As SecurityProtocolType = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
     ''' <summary>
     ''' Kind is Unspecified, so FromUnix returns times with no UTC marker, and ToUTC subtracts Time
     ''' as given, with no time-zone conversion.
@@ -53,8 +53,8 @@ Public Module Utilities
     End Property
 
     Public Sub SetSecurity()
-        If ServicePointManager.SecurityProtocol <> CType(TLSAll, SecurityProtocolType) Then
-            ServicePointManager.SecurityProtocol = CType(TLSAll, SecurityProtocolType)
+        If ServicePointManager.SecurityProtocol <> TLSAll Then
+            ServicePointManager.SecurityProtocol = TLSAll
         End If
     End Sub
 
@@ -402,10 +402,7 @@ Public Module Utilities
     ''' </summary>
     Friend Function LoadData(Of T)(Path As String) As T
         Try
-            Dim Serializer As New JavaScriptSerializer()
-            Dim Text As String = File.ReadAllText(Path)
-            Dim Data As T = Serializer.Deserialize(Of T)(Text)
-            Return Data
+            Return Serializer.Deserialize(Of T)(File.ReadAllText(Path))
         Catch
             Return Nothing
         End Try
@@ -413,10 +410,7 @@ Public Module Utilities
 
     Friend Function LoadData(Path As String) As Dictionary(Of String, Object)
         Try
-            Dim Serializer As New JavaScriptSerializer()
-            Dim Text As String = File.ReadAllText(Path)
-            Dim Data As Dictionary(Of String, Object) = Serializer.Deserialize(Of Dictionary(Of String, Object))(Text)
-            Return Data
+            Return Serializer.Deserialize(Of Dictionary(Of String, Object))(File.ReadAllText(Path))
         Catch
             Return Nothing
         End Try
@@ -427,9 +421,7 @@ Public Module Utilities
     ''' </summary>
     Friend Function SaveData(Data As Object, Path As String) As Boolean
         Try
-            Dim Serializer As New JavaScriptSerializer()
-            Dim Text As String = Serializer.Serialize(Data)
-            File.WriteAllText(Path, Text)
+            File.WriteAllText(Path, Serializer.Serialize(Data))
             Return True
         Catch
             Return False
@@ -465,8 +457,7 @@ Public Module Utilities
     ''' </summary>
     Public Function FromJson(Json As String) As Dictionary(Of String, Object)
         Try
-            Dim Data As Dictionary(Of String, Object) = Serializer.Deserialize(Of Dictionary(Of String, Object))(Json)
-            Return Data
+            Return Serializer.Deserialize(Of Dictionary(Of String, Object))(Json)
         Catch Ex As Exception
             Console.WriteLine(Ex.Message)
             Return Nothing
@@ -475,8 +466,7 @@ Public Module Utilities
 
     Public Function FromJson(Of T)(Json As String) As T
         Try
-            Dim Data As T = Serializer.Deserialize(Of T)(Json)
-            Return Data
+            Return Serializer.Deserialize(Of T)(Json)
         Catch Ex As Exception
             Console.WriteLine(Ex.Message)
             Return Nothing
@@ -573,9 +563,9 @@ Public Module Utilities
             ' One quote is taken from each end before decoding: input "ab" with its surrounding
             ' quotes returns ab, and escaped quotes stay.
             If Text.Length > 1 AndAlso Text.StartsWith(QT) AndAlso Text.EndsWith(QT) Then Text = Text.Substring(1, Text.Length - 2)
-            Dim Result As New Global.System.Text.StringBuilder()
+            Dim Result As New StringBuilder()
             For X As Integer = 0 To Text.Count - 1
-                If CStr(Text(X)) = "\" Then
+                If Text(X) = "\"c Then
                     X += 1
                     Select Case Text(X)
                         Case "u"c

@@ -10,8 +10,7 @@ Public Class Program
         Dim renderProcessHandler As IRenderProcessHandler = New V8Context()
 
         ' The runner's return value becomes this process's exit code, because Main returns it.
-        Dim exitCode = (New WcfBrowserSubprocessExecutable()).Main(args, renderProcessHandler)
-        Return exitCode
+        Return New WcfBrowserSubprocessExecutable().Main(args, renderProcessHandler)
     End Function
 
 End Class

@@ -10,7 +10,6 @@ Class CDMCallback
     End Sub
 
     Private disposedValue As Boolean ' To detect redundant calls
-    Private _IsDisposed As Boolean
     Public ReadOnly Property IsDisposed As Boolean Implements IRegisterCdmCallback.IsDisposed
         Get
             Return disposedValue

@@ -1,5 +1,4 @@
 Public Class CSScript
-    Private QT() As Char = {Chr(34), Chr(39)}
     Friend ReadOnly Property JRef As String
     Friend ReadOnly Property DOMBase As DOMBase
     Friend ReadOnly Property DOMHost As CSDOMHost

@@ -240,12 +240,12 @@ Public Class DOMBase
     Public Sub New()
         If Process.GetCurrentProcess.ProcessName = "devenv" Then
             SuspendLayout()
-            Dim Text As Label = New Label
-            Text.Dock = DockStyle.Fill
-            Text.Text = "CEFView"
-            Text.Font = New System.Drawing.Font(Me.Font.Name, 16)
-            Text.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
-            Me.Controls.Add(Text)
+            Dim Caption As Label = New Label
+            Caption.Dock = DockStyle.Fill
+            Caption.Text = "CEFView"
+            Caption.Font = New System.Drawing.Font(Me.Font.Name, 16)
+            Caption.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
+            Me.Controls.Add(Caption)
             ResumeLayout()
         End If
     End Sub

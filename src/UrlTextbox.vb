@@ -230,15 +230,15 @@ Class UrlTextbox : Inherits ToolStripControlHost
         Try
             ' The raw response is wrapped as the value of a "words" property so FromJson receives
             ' an object; element 1 of that array is read as the list of suggested terms.
-            Dim x = If(e.Error Is Nothing AndAlso Not e.Cancelled, FromJson($"{{words:{e.Result}}}"), Nothing)
-            If x Is Nothing Then
+            Dim Reply = If(e.Error Is Nothing AndAlso Not e.Cancelled, FromJson($"{{words:{e.Result}}}"), Nothing)
+            If Reply Is Nothing Then
                 ' When the response does not parse, history alone may fill all 8 slots.
                 GetUrlSuggestions(8)
             Else
                 ' History gets at most 5 slots and search terms fill up to 8 in total. For
                 ' example, 3 history matches leave room for 5 search terms.
                 GetUrlSuggestions(5)
-                For Each Item As String In x("words")(1)
+                For Each Item As String In Reply("words")(1)
                     If FindList.Count = 8 Then Exit For
                     Dim Suggestion As New AutoUrlItem
                     With Suggestion
